@@ -35,7 +35,6 @@ Partial Public Class form1
     Dim moyenneZrAEnvoyer(60) As Boolean ' zrs à envoyer en multicast ou pas
 
     ' Position des points mesurés
-    Const COORD_INVALID As Int32 = 2000000000
     ''' <summary>
     ''' The first bound of 60 gives indexes 0 to 60, so zone numbers 1 to 60 from numeroZR index
     ''' these arrays directly.
