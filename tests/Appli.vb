@@ -1,0 +1,147 @@
+Imports System.Net
+Imports System.Reflection
+Imports System.Threading
+Imports System.Web.Script.Serialization
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' DRATETIA's form1, shown on a UI thread of the tests, spoken to as its page speaks to it: the
+''' page's messages posted to the WebView2 stand-in, the scripts it queued read back. Message
+''' boxes and file dialogs are answered by a timer that ticks inside their modal loop.
+''' </summary>
+Public Class Appli
+    Implements IDisposable
+
+    Private Shared porteur As Form
+    Private Shared prochainPort As Integer = 18700 + (Process.GetCurrentProcess().Id Mod 1000) * 10
+
+    Public ReadOnly Adresse As String
+    Public ReadOnly Property Fenetre As DRATETIA.form1
+    ''' <summary>Title and text of each message box answered, in order.</summary>
+    Public ReadOnly Property Boites As New List(Of String)
+    ''' <summary>Answers for the next message boxes; OK when empty.</summary>
+    Public ReadOnly Property Reponses As New Queue(Of DialogResult)
+    ''' <summary>Names typed in the next file dialogs; Cancel when empty.</summary>
+    Public ReadOnly Property Fichiers As New Queue(Of String)
+    Public ReadOnly Property Scripts As New List(Of String)
+    Private lu As Integer = 0
+    Private minuteur As Windows.Forms.Timer
+    Private ReadOnly client As New WebClient With {.Encoding = Text.Encoding.UTF8}
+
+    Private Shared Sub DemarrerFilUI()
+        If porteur IsNot Nothing Then Exit Sub
+        Dim pret As New ManualResetEvent(False)
+        Dim fil As New Thread(Sub()
+                                  porteur = New Form()
+                                  Dim h = porteur.Handle
+                                  pret.Set()
+                                  Application.Run()
+                              End Sub) With {.IsBackground = True}
+        fil.SetApartmentState(ApartmentState.STA)
+        fil.Start()
+        pret.WaitOne()
+    End Sub
+
+    Public Sub New()
+        DemarrerFilUI()
+        Dim port = Interlocked.Increment(prochainPort)
+        Adresse = "http://127.0.0.1:" & port & "/"
+        porteur.Invoke(Sub()
+                           Environment.SetEnvironmentVariable("WEBVIEW2_PORT", port.ToString())
+                           _Fenetre = New DRATETIA.form1()
+                           minuteur = New Windows.Forms.Timer With {.Interval = 100}
+                           AddHandler minuteur.Tick, AddressOf Repondre
+                           minuteur.Start()
+                           _Fenetre.Show()
+                       End Sub)
+        Dim limite = Date.Now.AddSeconds(30)
+        Do
+            Try
+                Page = client.DownloadString(Adresse)
+                Exit Do
+            Catch ex As WebException When Date.Now < limite
+                Thread.Sleep(200)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>The page as the stand-in served it.</summary>
+    Public ReadOnly Property Page As String
+
+    Public Sub Poster(message As String)
+        client.UploadString(Adresse & "message", message)
+    End Sub
+
+    ''' <summary>Waits for the next queued script that holds the fragment and returns it.</summary>
+    Public Function Attendre(fragment As String, Optional secondes As Integer = 20) As String
+        Dim limite = Date.Now.AddSeconds(secondes)
+        Do
+            For i = lu To Scripts.Count - 1
+                If Scripts(i).Contains(fragment) Then
+                    lu = i + 1
+                    Return Scripts(i)
+                End If
+            Next
+            If Date.Now > limite Then
+                Throw New Xunit.Sdk.XunitException("no script with " & fragment & vbLf & "scripts: " &
+                    String.Join(vbLf, Scripts.Skip(lu)) & vbLf & "boxes: " & String.Join(vbLf, Boites))
+            End If
+            Scripts.AddRange(New JavaScriptSerializer().Deserialize(Of List(Of String))(client.DownloadString(Adresse & "scripts")))
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    ''' <summary>Waits until a message box holding the fragment has been answered.</summary>
+    Public Function AttendreBoite(fragment As String, Optional secondes As Integer = 20) As String
+        Dim limite = Date.Now.AddSeconds(secondes)
+        Do
+            SyncLock Boites
+                Dim b = Boites.FirstOrDefault(Function(t) t.Contains(fragment))
+                If b IsNot Nothing Then Return b
+            End SyncLock
+            If Date.Now > limite Then Throw New Xunit.Sdk.XunitException("no box with " & fragment & vbLf & String.Join(vbLf, Boites))
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    ''' <summary>Runs an action on the UI thread.</summary>
+    Public Sub SurFilUI(action As Action)
+        porteur.Invoke(action)
+    End Sub
+
+    Private Sub Repondre(sender As Object, e As EventArgs)
+        For Each f In Application.OpenForms.Cast(Of Form).ToList()
+            If Not f.Visible OrElse f.Tag Is "répondu" Then Continue For
+            Select Case f.GetType().Name
+                Case "MessageBoxForm"
+                    f.Tag = "répondu"
+                    Dim texte = CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                    SyncLock Boites
+                        Boites.Add(f.Text & " | " & texte)
+                    End SyncLock
+                    f.DialogResult = If(Reponses.Count > 0, Reponses.Dequeue(), DialogResult.OK)
+                Case "DialogForm"
+                    f.Tag = "répondu"
+                    If Fichiers.Count = 0 Then
+                        f.DialogResult = DialogResult.Cancel
+                    Else
+                        Dim boites = Controles(f).OfType(Of ComboBox)().ToList()
+                        boites(1).Text = Fichiers.Dequeue()
+                        CType(f.AcceptButton, Button).PerformClick()
+                    End If
+            End Select
+        Next
+    End Sub
+
+    Private Shared Function Controles(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controles(x)))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        porteur.Invoke(Sub()
+                           minuteur.Stop()
+                           _Fenetre.Dispose()
+                       End Sub)
+    End Sub
+End Class
