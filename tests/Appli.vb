@@ -64,6 +64,8 @@ Public Class Appli
                 Thread.Sleep(200)
             End Try
         Loop
+        ' As the page does, the first fetch of /scripts, whose last start-up script is this one.
+        Attendre("setMoyennesFromVB(")
     End Sub
 
     ''' <summary>The page as the stand-in served it.</summary>

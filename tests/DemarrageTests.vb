@@ -4,10 +4,8 @@ Public Class DemarrageTests
         Using appli As New Appli()
             Assert.Contains("window.chrome.webview", appli.Page)
             Assert.Contains("function setRecosFromVB", appli.Page)
-            appli.Attendre("setComPortsFromVB([")
-            appli.Attendre("setZrFromVB(1);")
-            appli.Attendre("setRecosFromVB([")
-            appli.Attendre("setMoyennesFromVB([")
+            Dim scripts = String.Join(vbLf, appli.Scripts)
+            Assert.Matches("^setComPortsFromVB\(\[.*\]\);\nsetZrFromVB\(1\);\nsetRecosFromVB\(\[.*\]\);\nsetMoyennesFromVB\(\[\]\);$", scripts)
             Assert.Empty(appli.Boites)
         End Using
     End Sub

@@ -3,7 +3,7 @@
 ' environment variable WEBVIEW2_PORT, 8765 otherwise) so that the page runs in a browser. The HTML
 ' it serves gets a script that defines window.chrome.webview.postMessage (POST /message) and runs
 ' the scripts queued by ExecuteScriptAsync (GET /scripts). A POST raises WebMessageReceived on the
-' UI thread; the page's first fetch of /scripts raises NavigationCompleted.
+' UI thread; the first fetch of /scripts after each page load raises NavigationCompleted.
 Imports System.Collections.Concurrent
 Imports System.Drawing
 Imports System.IO
@@ -160,6 +160,7 @@ Namespace Global.Microsoft.Web.WebView2.WinForms
                 End If
                 corps = File.ReadAllBytes(fichier)
                 If fichier.EndsWith(".html", StringComparison.OrdinalIgnoreCase) Then
+                    pageChargee = False
                     Dim html = Encoding.UTF8.GetString(corps)
                     Dim i = html.IndexOf("<head>", StringComparison.OrdinalIgnoreCase)
                     html = If(i < 0, PONT & html, html.Insert(i + 6, PONT))

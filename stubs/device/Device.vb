@@ -145,9 +145,12 @@ Module Device
                             listes(zr).Add(mot)
                     End Select
                 Loop
-                Console.WriteLine("moy : " & String.Join(" ; ", Enumerable.Range(1, 60).Where(Function(z) moyDistances(z).Count > 0).Select(
-                    Function(z) "ZR " & z & " " & String.Join(" ", moyDistances(z).Select(Function(d, j) (Flottant(d) / 1000).ToString("0.000", inv) & " km à " &
-                        If(j < moyVitesses(z).Count, (Flottant(moyVitesses(z)(j)) / 100).ToString("0.00", inv), "?") & " km/h")))))
+                ' A change is a distance and a speed; the unused slots (speed 0) are not printed.
+                Dim changements = Function(z As Integer) Enumerable.Range(0, Math.Min(moyDistances(z).Count, moyVitesses(z).Count)).
+                    Where(Function(j) Flottant(moyVitesses(z)(j)) <> 0).Select(Function(j) (Flottant(moyDistances(z)(j)) / 1000).ToString("0.000", inv) & " km à " &
+                        (Flottant(moyVitesses(z)(j)) / 100).ToString("0.00", inv) & " km/h")
+                Console.WriteLine("moy : " & String.Join(" ; ", Enumerable.Range(1, 60).Where(Function(z) changements(z).Any()).Select(
+                    Function(z) "ZR " & z & " " & String.Join(" ", changements(z)))))
             Case "rcp"
                 Ecrire("rcpcordok")
                 For zr = 1 To 60
