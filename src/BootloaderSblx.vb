@@ -135,14 +135,11 @@ Public Class BootloaderSblx
                End Sub)
     End Sub
 
-    ''' <summary>Envoie une commande à la cible capturée et attend sa réponse "commande" + "ok".</summary>
+    ''' <summary>Envoie une commande à la cible et attend sa réponse "commande" + "ok".</summary>
     Private Sub Commande(texte As String, libelle As String, Optional fermer As Boolean = False)
-        If Not capturee Then
-            RaiseEvent StatusMessage("La cible n'est pas capturée.")
-            Exit Sub
-        End If
         Lancer(Sub()
                    Try
+                       If Not port.IsOpen Then port.Open()
                        Echange(texte, texte)
                        RaiseEvent StatusMessage(libelle & " : fait.")
                        If fermer Then LibererPort()
@@ -155,6 +152,7 @@ Public Class BootloaderSblx
 
     Private Sub Echange(envoi As String, attendu As String)
         port.ReadTimeout = 5000
+        port.DiscardInBuffer()
         port.Write(envoi)
         Dim reponse = port.ReadTo("ok")
         RaiseEvent TargetMessage(reponse & "ok")

@@ -282,6 +282,10 @@ Partial Public Class form1
         Dim ctrls() As Control = Me.Controls.Find("Button4", True)
         If ctrls.Length > 0 Then ctrls(0).Visible = True
 
+        ' A serial port accepts only one open handle, and its name cannot change while it is open,
+        ' so the bootloader's handle is released before the name is set and the port opened.
+        If bootloader IsNot Nothing Then bootloader.LibererPort()
+
         If com.Text = "" Then
             MessageBox.Show(Traduit("Veuillez choisir un port. Si le REGULMASTER II n'est pas raccordé au PC, Veuillez quitter le programme, connecter " +
                                     "le REGULMASTER II au pc via le l'adaptateur usb serie, et redemarrer le programme."))
@@ -289,10 +293,6 @@ Partial Public Class form1
             SerialPort1.PortName = com.Text
         End If
         connexionReussie = False
-
-        ' A serial port accepts only one open handle, so the bootloader's handle is released
-        ' before Open.
-        If bootloader IsNot Nothing Then bootloader.LibererPort()
 
         Try
             SerialPort1.Open()

@@ -141,6 +141,9 @@ Public Class Appli
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A capture left running would go on calling the window after it is gone.
+        Poster("firmware-stop-capture")
+        Thread.Sleep(300)
         porteur.Invoke(Sub()
                            minuteur.Stop()
                            _Fenetre.Dispose()

@@ -105,8 +105,15 @@ Namespace Global.Microsoft.Web.WebView2.WinForms
             Return Task.FromResult("null")
         End Function
 
+        ''' <summary>Runs a handler on the UI thread; as in WinForms, what it throws goes to Application.ThreadException.</summary>
         Private Sub SurLeFilUI(action As Action)
-            If IsHandleCreated AndAlso Not IsDisposed Then BeginInvoke(action)
+            If IsHandleCreated AndAlso Not IsDisposed Then BeginInvoke(Sub()
+                                                                           Try
+                                                                               action()
+                                                                           Catch ex As Exception
+                                                                               Application.OnThreadException(ex)
+                                                                           End Try
+                                                                       End Sub)
         End Sub
 
         Private Sub Servir()
