@@ -27,6 +27,7 @@ Public Class Appli
     Public ReadOnly Property Scripts As New List(Of String)
     Private lu As Integer = 0
     Private minuteur As Windows.Forms.Timer
+    Private ReadOnly repondus As New HashSet(Of Form)
     Private ReadOnly client As New WebClient With {.Encoding = Text.Encoding.UTF8}
 
     Private Shared Sub DemarrerFilUI()
@@ -113,25 +114,33 @@ Public Class Appli
     End Sub
 
     Private Sub Repondre(sender As Object, e As EventArgs)
+        ' A dialog is answered once each time it is shown; a file dialog's form serves again.
+        repondus.RemoveWhere(Function(f) Not f.Visible)
         For Each f In Application.OpenForms.Cast(Of Form).ToList()
-            If Not f.Visible OrElse f.Tag Is "répondu" Then Continue For
+            If Not f.Visible OrElse repondus.Contains(f) Then Continue For
             Select Case f.GetType().Name
                 Case "MessageBoxForm"
-                    f.Tag = "répondu"
+                    repondus.Add(f)
                     Dim texte = CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
                     SyncLock Boites
                         Boites.Add(f.Text & " | " & texte)
                     End SyncLock
                     f.DialogResult = If(Reponses.Count > 0, Reponses.Dequeue(), DialogResult.OK)
                 Case "DialogForm"
-                    f.Tag = "répondu"
+                    repondus.Add(f)
                     If Fichiers.Count = 0 Then
                         f.DialogResult = DialogResult.Cancel
-                    Else
-                        Dim boites = Controles(f).OfType(Of ComboBox)().ToList()
-                        boites(1).Text = Fichiers.Dequeue()
-                        CType(f.AcceptButton, Button).PerformClick()
+                        Continue For
                     End If
+                    Dim boites = Controles(f).OfType(Of ComboBox)().ToList()
+                    If boites.Count >= 2 Then
+                        boites(1).Text = Fichiers.Dequeue()
+                    Else
+                        ' The folder dialog: its tree's selection becomes SelectedPath.
+                        Dim champ = f.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).First(Function(c) c.FieldType Is GetType(CommonDialog))
+                        CType(champ.GetValue(f), FolderBrowserDialog).SelectedPath = Fichiers.Dequeue()
+                    End If
+                    CType(f.AcceptButton, Button).PerformClick()
             End Select
         Next
     End Sub
