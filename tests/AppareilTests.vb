@@ -1,5 +1,4 @@
 Imports System.IO.Ports
-Imports System.Reflection
 
 ''' <summary>The device jobs, from the page through form1, against the device stand-in.</summary>
 Public Class AppareilTests
@@ -7,11 +6,6 @@ Public Class AppareilTests
         "{""point"":1,""dist"":""0"",""lat"":""48.1"",""lng"":""2.1"",""type"":""DEPART""}," &
         "{""point"":2,""dist"":""1.5"",""lat"":""48.11"",""lng"":""2.11"",""type"":""CP""}," &
         "{""point"":3,""dist"":""2.25"",""lat"":"""",""lng"":"""",""type"":""PK""}]}"
-
-    Private Shared Function PortOuvert(appli As Appli) As Boolean
-        Dim port = CType(appli.Fenetre.GetType().GetProperty("SerialPort1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(appli.Fenetre), SerialPort)
-        Return port.IsOpen
-    End Function
 
     <Fact>
     Public Sub ConnecterSansTextesProposeDeLesChargerEtLesCharge()
@@ -153,14 +147,14 @@ Public Class AppareilTests
                 appareil.Write(mot, 0, 4)
                 appli.Attendre("errorTransferProgress(""Erreur d’envoi distances seules : Échec accusé réception distance.")
                 appli.AttendreBoite("ZR 1, point 1")
-                Assert.False(PortOuvert(appli))
+                Assert.False(appli.PortSerieOuvert)
 
                 appli.Poster("send-texts")
                 Assert.Equal("txt", LireTexte(appareil, 3))
                 appareil.Write("txtok")
                 appli.Attendre("errorTransferProgress(""Timeout pendant le chargement des textes"")")
                 appli.AttendreBoite("Échec : timeout de communication.")
-                Assert.False(PortOuvert(appli))
+                Assert.False(appli.PortSerieOuvert)
             End Using
         End Using
     End Sub

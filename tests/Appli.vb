@@ -108,6 +108,13 @@ Public Class Appli
         Loop
     End Function
 
+    ''' <summary>Whether the program's serial port (SerialPort1) is open.</summary>
+    Public ReadOnly Property PortSerieOuvert As Boolean
+        Get
+            Return CType(Fenetre.GetType().GetProperty("SerialPort1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Fenetre), IO.Ports.SerialPort).IsOpen
+        End Get
+    End Property
+
     ''' <summary>Runs an action on the UI thread.</summary>
     Public Sub SurFilUI(action As Action)
         porteur.Invoke(action)

@@ -4,6 +4,11 @@ Imports System.IO
 Public Class DonneesTests
     Implements IDisposable
 
+    ''' <summary>The page's table for a start point, a point without coordinates and a PK.</summary>
+    Private Const TROIS_POINTS As String = "setRecosFromVB([{""dist"":""0.000"",""lat"":""48.1000000"",""lng"":""2.1000000"",""type"":""DEPART""}," &
+        "{""dist"":""1.250"",""lat"":"""",""lng"":"""",""type"":""CP""}," &
+        "{""dist"":""2.500"",""lat"":""48.1200000"",""lng"":""2.1200000"",""type"":""PK""}]);"
+
     Private ReadOnly dossier As String = Path.Combine(Path.GetTempPath(), "dratetia-tests-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
@@ -37,9 +42,7 @@ Public Class DonneesTests
             appli.Fichiers.Enqueue(Fichier("etape.csv", "2.1000000,48.1000000,0.000,DEPART", "INVALIDE,INVALIDE,1.250,CP", "", "2.1200000,48.1200000,2.500,pk"))
             appli.Poster("open-combined-recos")
             appli.Attendre("setCombinedRecoFileFromVB(""etape.csv"")")
-            Assert.Equal("setRecosFromVB([{""dist"":""0.000"",""lat"":""48.1000000"",""lng"":""2.1000000"",""type"":""DEPART""}," &
-                         "{""dist"":""1.250"",""lat"":"""",""lng"":"""",""type"":""CP""}," &
-                         "{""dist"":""2.500"",""lat"":""48.1200000"",""lng"":""2.1200000"",""type"":""PK""}]);", appli.Attendre("setRecosFromVB("))
+            Assert.Equal(TROIS_POINTS, appli.Attendre("setRecosFromVB("))
         End Using
     End Sub
 
@@ -96,9 +99,7 @@ Public Class DonneesTests
             appli.Poster("open-combined-recos")
             appli.Attendre("setCombinedRecoFileFromVB(""zr.csv"")")
             Assert.Equal({"2.1000000,48.1000000,0.000,DEPART", "0.0000000,0.0000000,1.250,CP", "2.1200000,48.1200000,2.500,PK"}, File.ReadAllLines(chemin))
-            Assert.Equal("setRecosFromVB([{""dist"":""0.000"",""lat"":""48.1000000"",""lng"":""2.1000000"",""type"":""DEPART""}," &
-                         "{""dist"":""1.250"",""lat"":"""",""lng"":"""",""type"":""CP""}," &
-                         "{""dist"":""2.500"",""lat"":""48.1200000"",""lng"":""2.1200000"",""type"":""PK""}]);", appli.Attendre("setRecosFromVB("))
+            Assert.Equal(TROIS_POINTS, appli.Attendre("setRecosFromVB("))
         End Using
     End Sub
 

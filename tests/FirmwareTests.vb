@@ -110,8 +110,7 @@ Public Class FirmwareTests
                 cible.ReadTo("prog")
                 cible.Write("progok")
                 appli.Attendre("errorFirmwareProgress(""Programmation interrompue")
-                Dim port = CType(appli.Fenetre.GetType().GetProperty("SerialPort1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(appli.Fenetre), SerialPort)
-                Assert.False(port.IsOpen)
+                Assert.False(appli.PortSerieOuvert)
             End Using
         End Using
     End Sub
