@@ -18,10 +18,7 @@ Public Class Appareil
         Port = "/tmp/ttyDRATETIA-test" & Process.GetCurrentProcess().Id & "-" & n
         Dim extremite = Port & "-device"
         socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & Port & " pty,raw,echo=0,link=" & extremite) With {.UseShellExecute = False})
-        Dim limite = Date.Now.AddSeconds(10)
-        While Not IO.File.Exists(extremite) AndAlso Date.Now < limite
-            Thread.Sleep(50)
-        End While
+        Appli.Patienter(Function() IO.File.Exists(extremite), 10)
         If Not demarrerAppareil Then Exit Sub
         appareil = Process.Start(New ProcessStartInfo("mono", """" & Environment.GetEnvironmentVariable("DEVICE_EXE") & """ " & extremite & " " & arguments) With {
                                  .UseShellExecute = False, .RedirectStandardOutput = True})
@@ -43,18 +40,15 @@ Public Class Appareil
     End Property
 
     Public Function AttendreLigne(debut As String, Optional secondes As Integer = 60) As String
-        Dim limite = Date.Now.AddSeconds(secondes)
-        Do
-            SyncLock Lignes
-                Dim l = Lignes.FirstOrDefault(Function(x) x.StartsWith(debut))
-                If l IsNot Nothing Then
-                    Lignes.Remove(l)
-                    Return l
-                End If
-            End SyncLock
-            If Date.Now > limite Then Throw New Xunit.Sdk.XunitException("the device printed no " & debut & vbLf & String.Join(vbLf, Lignes))
-            Thread.Sleep(100)
-        Loop
+        Dim l As String = Nothing
+        If Not Appli.Patienter(Function()
+                                   SyncLock Lignes
+                                       l = Lignes.FirstOrDefault(Function(x) x.StartsWith(debut))
+                                       If l IsNot Nothing Then Lignes.Remove(l)
+                                   End SyncLock
+                                   Return l IsNot Nothing
+                               End Function, secondes) Then Throw New Xunit.Sdk.XunitException("the device printed no " & debut & vbLf & String.Join(vbLf, Lignes))
+        Return l
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

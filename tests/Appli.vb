@@ -97,13 +97,22 @@ Public Class Appli
 
     ''' <summary>Waits until a message box holding the fragment has been answered.</summary>
     Public Function AttendreBoite(fragment As String, Optional secondes As Integer = 20) As String
+        Dim b As String = Nothing
+        If Not Patienter(Function()
+                             SyncLock Boites
+                                 b = Boites.FirstOrDefault(Function(t) t.Contains(fragment))
+                             End SyncLock
+                             Return b IsNot Nothing
+                         End Function, secondes) Then Throw New Xunit.Sdk.XunitException("no box with " & fragment & vbLf & String.Join(vbLf, Boites))
+        Return b
+    End Function
+
+    ''' <summary>Polls the condition every 100 ms for at most the given seconds; whether it came true.</summary>
+    Public Shared Function Patienter(condition As Func(Of Boolean), secondes As Integer) As Boolean
         Dim limite = Date.Now.AddSeconds(secondes)
         Do
-            SyncLock Boites
-                Dim b = Boites.FirstOrDefault(Function(t) t.Contains(fragment))
-                If b IsNot Nothing Then Return b
-            End SyncLock
-            If Date.Now > limite Then Throw New Xunit.Sdk.XunitException("no box with " & fragment & vbLf & String.Join(vbLf, Boites))
+            If condition() Then Return True
+            If Date.Now > limite Then Return False
             Thread.Sleep(100)
         Loop
     End Function

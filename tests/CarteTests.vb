@@ -39,10 +39,7 @@ Public Class CarteTests
     Private Shared Function Ouvrir(appli As Appli) As GMapControl
         appli.Poster(RECOS)
         appli.Poster("show-map")
-        Dim limite = Date.Now.AddSeconds(20)
-        While Not CarteVisible(appli) AndAlso Date.Now < limite
-            Threading.Thread.Sleep(100)
-        End While
+        Appli.Patienter(Function() CarteVisible(appli), 20)
         Return Carte(appli)
     End Function
 

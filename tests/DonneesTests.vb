@@ -91,10 +91,7 @@ Public Class DonneesTests
             Dim chemin = Path.Combine(dossier, "zr.csv")
             appli.Fichiers.Enqueue(chemin)
             appli.Poster("save-combined-recos")
-            Dim limite = Date.Now.AddSeconds(20)
-            While Not (File.Exists(chemin) AndAlso File.ReadAllLines(chemin).Length = 3) AndAlso Date.Now < limite
-                Threading.Thread.Sleep(100)
-            End While
+            Appli.Patienter(Function() File.Exists(chemin) AndAlso File.ReadAllLines(chemin).Length = 3, 20)
             appli.Fichiers.Enqueue(chemin)
             appli.Poster("open-combined-recos")
             appli.Attendre("setCombinedRecoFileFromVB(""zr.csv"")")
