@@ -265,6 +265,7 @@ Partial Public Class form1
         Next
 
         If nbPts < 0 Then Label13.Text = "0"
+        point_tot = nbPts + 1
 
         ' Before CoreWebView2 exists, the map page is not updated.
         If webDratetia IsNot Nothing AndAlso webDratetia.CoreWebView2 IsNot Nothing Then
