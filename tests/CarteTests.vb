@@ -38,6 +38,10 @@ Public Class CarteTests
 
     Private Shared Function Ouvrir(appli As Appli) As GMapControl
         appli.Poster(RECOS)
+        Return Montrer(appli)
+    End Function
+
+    Private Shared Function Montrer(appli As Appli) As GMapControl
         appli.Poster("show-map")
         Appli.Patienter(Function() CarteVisible(appli), 20)
         Return Carte(appli)
@@ -156,14 +160,11 @@ Public Class CarteTests
     Public Sub RevenirAUneZrAffichePourLaCarteTousSesPoints()
         Using appli As New Appli()
             appli.Poster("zr-changed:2")
-            appli.Poster("{""action"":""recos-updated"",""payload"":[{""point"":1,""dist"":""0"",""lat"":""43.60"",""lng"":""1.45"",""type"":""DEPART""}," &
-                         "{""point"":2,""dist"":""0.85"",""lat"":""43.61"",""lng"":""1.46"",""type"":""CP""},{""point"":3,""dist"":""1.7"",""lat"":""43.615"",""lng"":""1.47"",""type"":""CH""}]}")
+            appli.Poster(DonneesTests.Recos("0|43.60|1.45|DEPART", "0.85|43.61|1.46|CP", "1.7|43.615|1.47|CH"))
             appli.Poster("zr-changed:9")
-            appli.Poster("{""action"":""recos-updated"",""payload"":[{""point"":1,""dist"":""0"",""lat"":""44.0"",""lng"":""2.0"",""type"":""DEPART""},{""point"":2,""dist"":""1"",""lat"":""44.01"",""lng"":""2.0"",""type"":""CP""}]}")
+            appli.Poster(DonneesTests.Recos("0|44.0|2.0|DEPART", "1|44.01|2.0|CP"))
             appli.Poster("zr-changed:2")
-            appli.Poster("show-map")
-            Appli.Patienter(Function() CarteVisible(appli), 20)
-            Dim c = Carte(appli)
+            Dim c = Montrer(appli)
             Dim marqueurs = SurUI(appli, Function() c.Overlays(2).Markers.Cast(Of GMarkerGoogle).ToList())
             Assert.Equal({0, 1, 2}, marqueurs.Select(Function(m) CInt(m.Tag)))
             Assert.Equal(GMarkerGoogleType.red_big_stop, marqueurs(2).Type)

@@ -25,7 +25,7 @@ Public Class DonneesTests
         Return chemin
     End Function
 
-    Private Shared Function Recos(ParamArray points As String()) As String
+    Friend Shared Function Recos(ParamArray points As String()) As String
         Return "{""action"":""recos-updated"",""payload"":[" & String.Join(",", points.Select(Function(p, i)
                                                                                                    Dim c = p.Split("|"c)
                                                                                                    Return "{""point"":" & (i + 1) & ",""dist"":""" & c(0) & """,""lat"":""" & c(1) & """,""lng"":""" & c(2) & """,""type"":""" & c(3) & """}"
