@@ -352,17 +352,17 @@ Partial Public Class form1
                 Exit Sub
             End If
 
-            If webDratetia.CoreWebView2 Is Nothing Then
-                Exit Sub
-            End If
-
-            ' Off the UI thread the call re-enters itself through BeginInvoke, so the null and
-            ' disposed checks run again on the UI thread. The script runs fire-and-forget and its
-            ' result is never awaited.
+            ' Off the UI thread the call re-enters itself through BeginInvoke before CoreWebView2,
+            ' which may only be read on the UI thread, so the checks run again there. The script
+            ' runs fire-and-forget and its result is never awaited.
             If webDratetia.InvokeRequired Then
                 webDratetia.BeginInvoke(Sub()
                                          WebExecute(script)
                                      End Sub)
+                Exit Sub
+            End If
+
+            If webDratetia.CoreWebView2 Is Nothing Then
                 Exit Sub
             End If
 

@@ -417,6 +417,7 @@ Partial Public Class form1
                 fs.Close()
 
             Catch ex As Exception
+                If fs IsNot Nothing Then fs.Close()
                 MessageBox.Show(Traduit("echec."))
                 MessageBox.Show(ex.Message)
             End Try

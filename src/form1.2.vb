@@ -199,6 +199,13 @@ Partial Public Class form1
                 Return
             End If
 
+            ' Every row is read before anything is cleared, so a bad row leaves the zone's
+            ' averages as they were.
+            For i As Integer = 0 To payload.Count - 1
+                If ParseDoubleWeb(payload(i).dist) < 0 Then Throw New Exception(Traduit("Distance négative à la ligne {0}", i + 1))
+                If ParseDoubleWeb(payload(i).moyenne) <= 0 Then Throw New Exception(Traduit("Moyenne invalide à la ligne {0}", i + 1))
+            Next
+
             ' All 70 slots are zeroed so a shorter new list leaves no entries from the previous
             ' one.
             For i As Integer = 0 To 69
@@ -206,8 +213,6 @@ Partial Public Class form1
                 moyenne_tab(zr, i) = 0
             Next
 
-            ' A parse or range error thrown here leaves the zone's slots partly rewritten while
-            ' nb_moy_tab still holds the old count.
             For i As Integer = 0 To payload.Count - 1
                 Dim d As Double = ParseDoubleWeb(payload(i).dist)
                 Dim m As Double = ParseDoubleWeb(payload(i).moyenne)
@@ -239,6 +244,14 @@ Partial Public Class form1
                 MessageBox.Show(Traduit("Maximum {0} points affichables par ZR.", MAX_POINTS_AFFICHAGE_RECOS), "Recos", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
+
+            ' Every row is read before the lists and tables are cleared, so a bad row leaves the
+            ' zone's points as they were.
+            For i As Integer = 0 To payload.Count - 1
+                If ParseDoubleWeb(payload(i).dist) < 0 Then Throw New Exception(Traduit("Distance négative à la ligne {0}", i + 1))
+                If Not String.IsNullOrWhiteSpace(payload(i).lat) Then ParseDoubleWeb(payload(i).lat)
+                If Not String.IsNullOrWhiteSpace(payload(i).lng) Then ParseDoubleWeb(payload(i).lng)
+            Next
 
             latitudelist1.Items.Clear()
             longitudelist1.Items.Clear()

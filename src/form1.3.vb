@@ -31,8 +31,8 @@ Partial Public Class form1
             If IsNumeric(latitudedec.Text) And IsNumeric(longitudedec.Text) And IsNumeric(distgps.Text) = True Then
                 If modif1 = 0 Then
 
-                    ' At most 99 points are appended; once num_chang1max reaches 99 the lists get
-                    ' no new entries.
+                    ' At most 99 points are appended; once num_chang1max reaches 99 neither the
+                    ' lists nor the tables get new entries.
                     If num_chang1max < 99 Then 'nombre max de valeur pour stocker les données
                         latitudelist1.Items.Add(latitudedec.Text)
                         longitudelist1.Items.Add(longitudedec.Text)
@@ -56,7 +56,7 @@ Partial Public Class form1
                         latitudelist3.Items.Add(latitudedeg.Text & "' " & latitudeminutedec.Text)
                         longitudelist3.Items.Add(longitudedeg.Text & "' " & longitudeminutedec.Text)
                         distancelist.Items.Add(distgps.Text)
-                        num_chang1 += 1
+                        num_chang1 = distancelist.Items.Count - 1
 
 
                         ' num_chang1max keeps the highest count reached, even after num_chang1 has
@@ -66,15 +66,14 @@ Partial Public Class form1
                         End If
 
 
+                        ' Convert.ToSingle narrows the value before it goes into the Double table;
+                        ' near 45 degrees a Single only resolves steps of about 0,0000038 degree.
+                        latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
+                        longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
+                        ' The distance is kept as a whole number of thousandths: 1,25 is stored as
+                        ' 1250, the Single product being rounded on assignment to Int64.
+                        distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     End If
-
-                    ' Convert.ToSingle narrows the value before it goes into the Double table;
-                    ' near 45 degrees a Single only resolves steps of about 0,0000038 degree.
-                    latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
-                    longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
-                    ' The distance is kept as a whole number of thousandths: 1,25 is stored as
-                    ' 1250, the Single product being rounded on assignment to Int64.
-                    distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
 
                 Else
 
@@ -125,8 +124,8 @@ Partial Public Class form1
                 End If
                 _erasePointAlt = 0 'lance l'evenement changement d'index de la listbox
 
-                ' Shown 1-based. After an append num_chang1 has already been incremented, so this
-                ' shows the number that follows the point just added.
+                ' Shown 1-based. After an append num_chang1 is the new point's index, so this
+                ' shows its number.
                 Label13.Text = num_chang1 + 1 'ecriture du n° lors de la saisie et non lors du survol par la sourie.
                 PointTotalLabel.Text = distancelist.Items.Count
 
@@ -163,16 +162,15 @@ Partial Public Class form1
                         latitudelist3.Items.Add(latitudedeg.Text & "' " & latitudeminutedec.Text)
                         longitudelist3.Items.Add(longitudedeg.Text & "' " & longitudeminutedec.Text)
                         distancelist.Items.Add(distgps.Text)
-                        num_chang1 += 1
+                        num_chang1 = distancelist.Items.Count - 1
                         If (num_chang1) > num_chang1max Then
                             num_chang1max = num_chang1
                         End If
 
+                        latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
+                        longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
+                        distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     End If
-
-                    latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
-                    longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
-                    distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                 Else
                     _erasePointAlt = 1
                     latitudelist2.Items.Item(num_chang1) = latitudedeg.Text & "' " & latitudeminute.Text & "' " & latitudeseconde.Text & "'"
@@ -206,6 +204,7 @@ Partial Public Class form1
                 End If
                 _erasePointAlt = 0
                 Label13.Text = num_chang1 + 1
+                PointTotalLabel.Text = distancelist.Items.Count
                 num_chang1_tab(Convert.ToInt32(numeroZR.Value)) = num_chang1max
 
             End If
@@ -237,15 +236,15 @@ Partial Public Class form1
                         latitudelist2.Items.Add(latitudedeg.Text & "' " & latitudeminute.Text & "' " & latitudeseconde.Text & "'")
                         longitudelist2.Items.Add(longitudedeg.Text & "' " & longitudeminute.Text & "' " & longitudeseconde.Text & "'")
                         distancelist.Items.Add(distgps.Text)
-                        num_chang1 += 1
+                        num_chang1 = distancelist.Items.Count - 1
                         If (num_chang1) > num_chang1max Then
                             num_chang1max = num_chang1
                         End If
 
+                        latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
+                        longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
+                        distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     End If
-                    latitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(latitudedec.Text))
-                    longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
-                    distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                 Else
                     _erasePointAlt = 1
                     latitudelist3.Items.Item(num_chang1) = latitudedeg.Text & "' " & latitudeminutedec.Text
@@ -285,6 +284,7 @@ Partial Public Class form1
                 _erasePointAlt = 0
 
                 Label13.Text = num_chang1 + 1
+                PointTotalLabel.Text = distancelist.Items.Count
                 num_chang1_tab(Convert.ToInt32(numeroZR.Value)) = num_chang1max
 
 

@@ -21,8 +21,8 @@ Partial Public Class form1
         ' ClearSelected raise this event and would otherwise re-select every list at an index that
         ' no longer matches.
         If _erasePointAlt = 0 Then
-            ' The lists are parallel, so longitudelist2's index is the same row in all of them.
-            num_chang1 = longitudelist2.SelectedIndex
+            ' The lists are parallel, so this list's index is the same row in all of them.
+            num_chang1 = longitudelist3.SelectedIndex
             Label13.Text = num_chang1 + 1
             distancelist.SelectedIndex = num_chang1
             latitudelist1.SelectedIndex = num_chang1
@@ -64,6 +64,8 @@ Partial Public Class form1
                 latitude_tab(numeroZR.Value, _currentIndex) = latitude_tab(numeroZR.Value, _currentIndex + 1)
                 longitude_tab(numeroZR.Value, _currentIndex) = longitude_tab(numeroZR.Value, _currentIndex + 1)
                 distance_gps_tab(numeroZR.Value, _currentIndex) = distance_gps_tab(numeroZR.Value, _currentIndex + 1)
+                distance_gps_brut_tab(numeroZR.Value, _currentIndex) = distance_gps_brut_tab(numeroZR.Value, _currentIndex + 1)
+                type_pt_tab(numeroZR.Value, _currentIndex) = type_pt_tab(numeroZR.Value, _currentIndex + 1)
             Next
 
             ' num_chang1_tab holds the index of the last point, not a count: -1 means an empty ZR,

@@ -101,69 +101,69 @@ Partial Public Class form1
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             Try
                 ' create a reader and open the file 
-                Dim objReader As New System.IO.StreamReader(OpenFileDialog1.FileName)
+                Using objReader As New System.IO.StreamReader(OpenFileDialog1.FileName)
 
 
 
-                latitudelist1.Items.Clear()
-                longitudelist1.Items.Clear()
-                latitudelist2.Items.Clear()
-                longitudelist2.Items.Clear()
-                latitudelist3.Items.Clear()
-                longitudelist3.Items.Clear()
-                Dim s As String
-                Do
-                    ' read a line of text
-                    s = objReader.ReadLine()
-                    ' if the line of text is not nothing then...
-                    If Not s Is Nothing Then
-                        ' add a line of text to the listbox
-                        datasplit = s.Split(",")
-                        ' Field 0 is longitude and field 1 is latitude. Dots become commas for
-                        ' parsing with the current culture.
-                        datasplit(0) = Replace(datasplit(0), ".", ",")
-                        datasplit(1) = Replace(datasplit(1), ".", ",")
+                    latitudelist1.Items.Clear()
+                    longitudelist1.Items.Clear()
+                    latitudelist2.Items.Clear()
+                    longitudelist2.Items.Clear()
+                    latitudelist3.Items.Clear()
+                    longitudelist3.Items.Clear()
+                    Dim s As String
+                    Do
+                        ' read a line of text
+                        s = objReader.ReadLine()
+                        ' if the line of text is not nothing then...
+                        If Not s Is Nothing Then
+                            ' add a line of text to the listbox
+                            datasplit = s.Split(",")
+                            ' Field 0 is longitude and field 1 is latitude. Dots become commas for
+                            ' parsing with the current culture.
+                            datasplit(0) = Replace(datasplit(0), ".", ",")
+                            datasplit(1) = Replace(datasplit(1), ".", ",")
 
-                        latitudelist1.Items.Add(datasplit(1)) 'conversion VF
-                        longitudelist1.Items.Add(datasplit(0)) 'conversion VF
-                        latitudedec.Text = datasplit(1)
-                        longitudedec.Text = datasplit(0)
+                            latitudelist1.Items.Add(datasplit(1)) 'conversion VF
+                            longitudelist1.Items.Add(datasplit(0)) 'conversion VF
+                            latitudedec.Text = datasplit(1)
+                            longitudedec.Text = datasplit(0)
 
-                        ' Degrees, then minutes, then seconds, each from the remainder of the
-                        ' previous step. For example, 48.8566 gives 48°, 51.396 min, then 51 min
-                        ' and 23.76 s. For a negative value Floor goes down, so -1.5 gives -2° and
-                        ' 30 min.
-                        latitudedeg.Text = Math.Floor(Convert.ToDecimal(latitudedec.Text))
-                        longitudedeg.Text = Math.Floor(Convert.ToDecimal(longitudedec.Text))
-
-
-                        latitudeminutedec.Text = (latitudedec.Text - latitudedeg.Text) * 60
-                        longitudeminutedec.Text = (longitudedec.Text - longitudedeg.Text) * 60
+                            ' Degrees, then minutes, then seconds, each from the remainder of the
+                            ' previous step. For example, 48.8566 gives 48°, 51.396 min, then 51 min
+                            ' and 23.76 s. For a negative value Floor goes down, so -1.5 gives -2° and
+                            ' 30 min.
+                            latitudedeg.Text = Math.Floor(Convert.ToDecimal(latitudedec.Text))
+                            longitudedeg.Text = Math.Floor(Convert.ToDecimal(longitudedec.Text))
 
 
-                        latitudeminute.Text = Math.Floor(Convert.ToDecimal(latitudeminutedec.Text))
-                        longitudeminute.Text = Math.Floor(Convert.ToDecimal(longitudeminutedec.Text))
+                            latitudeminutedec.Text = (latitudedec.Text - latitudedeg.Text) * 60
+                            longitudeminutedec.Text = (longitudedec.Text - longitudedeg.Text) * 60
 
-                        latitudeseconde.Text = (latitudeminutedec.Text - latitudeminute.Text) * 60
-                        longitudeseconde.Text = (longitudeminutedec.Text - longitudeminute.Text) * 60
 
-                        latitudelist2.Items.Add(latitudedeg.Text & "' " & latitudeminute.Text & "' " & latitudeseconde.Text & "'") 'latitude deg min sec conversion        
-                        longitudelist2.Items.Add(longitudedeg.Text & "' " & longitudeminute.Text & "' " & longitudeseconde.Text & "'") 'longitude deg min sec conversion        
-                        latitudelist3.Items.Add(latitudedeg.Text & "' " & latitudeminutedec.Text) 'latitude deg min décimales conversion        
-                        longitudelist3.Items.Add(longitudedeg.Text & "' " & longitudeminutedec.Text) 'longitude deg min décimales conversion        
+                            latitudeminute.Text = Math.Floor(Convert.ToDecimal(latitudeminutedec.Text))
+                            longitudeminute.Text = Math.Floor(Convert.ToDecimal(longitudeminutedec.Text))
 
-                        latitude_tab(numeroZR.Value, numero_point) = Convert.ToSingle(latitudedec.Text)
-                        longitude_tab(numeroZR.Value, numero_point) = Convert.ToSingle(longitudedec.Text)
+                            latitudeseconde.Text = (latitudeminutedec.Text - latitudeminute.Text) * 60
+                            longitudeseconde.Text = (longitudeminutedec.Text - longitudeminute.Text) * 60
 
-                        numero_point = numero_point + 1
+                            latitudelist2.Items.Add(latitudedeg.Text & "' " & latitudeminute.Text & "' " & latitudeseconde.Text & "'") 'latitude deg min sec conversion        
+                            longitudelist2.Items.Add(longitudedeg.Text & "' " & longitudeminute.Text & "' " & longitudeseconde.Text & "'") 'longitude deg min sec conversion        
+                            latitudelist3.Items.Add(latitudedeg.Text & "' " & latitudeminutedec.Text) 'latitude deg min décimales conversion        
+                            longitudelist3.Items.Add(longitudedeg.Text & "' " & longitudeminutedec.Text) 'longitude deg min décimales conversion        
 
+                            latitude_tab(numeroZR.Value, numero_point) = Convert.ToSingle(latitudedec.Text)
+                            longitude_tab(numeroZR.Value, numero_point) = Convert.ToSingle(longitudedec.Text)
+
+                            numero_point = numero_point + 1
+
+                        End If
+                    Loop Until s Is Nothing
+                    If numero_point > 99 Then
+                        MessageBox.Show("Attention vous avez plus de 100 points, reduisez leur nombre!")
                     End If
-                Loop Until s Is Nothing
-                If numero_point > 99 Then
-                    MessageBox.Show("Attention vous avez plus de 100 points, reduisez leur nombre!")
-                End If
 
-                objReader.Close()
+                End Using
             Catch Ex As Exception
                 ' error trapping
                 MessageBox.Show(Traduit("echec."))
@@ -202,34 +202,34 @@ Partial Public Class form1
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             Try
                 ' create a reader and open the file 
-                Dim objReader As New System.IO.StreamReader(OpenFileDialog1.FileName)
+                Using objReader As New System.IO.StreamReader(OpenFileDialog1.FileName)
 
 
-                distancelist.Items.Clear()
-                Dim str As String
-                Do
-                    ' read a line of text
-                    str = objReader.ReadLine()
-                    ' if the line of text is not nothing then...
-                    If Not str Is Nothing Then
-                        ' add a line of text to the listbox                   
-                        str = Replace(str, ".", ",")
-                        distancelist.Items.Add(str)
-                        distgps.Text = str
+                    distancelist.Items.Clear()
+                    Dim str As String
+                    Do
+                        ' read a line of text
+                        str = objReader.ReadLine()
+                        ' if the line of text is not nothing then...
+                        If Not str Is Nothing Then
+                            ' add a line of text to the listbox                   
+                            str = Replace(str, ".", ",")
+                            ' Distances are in km in the file and stored here in metres. A line
+                            ' that is not a number throws before its row is added.
+                            distance_gps_tab(numeroZR.Value, numero_point_dist) = 1000 * Convert.ToSingle(str) ' * 1000 : conv km => mètre
+                            distancelist.Items.Add(str)
+                            distgps.Text = str
 
-                        ' Distances are in km in the file and stored here in metres.
-                        distance_gps_tab(numeroZR.Value, numero_point_dist) = 1000 * Convert.ToSingle(distgps.Text) ' * 1000 : conv km => mètre
 
+                            numero_point_dist = numero_point_dist + 1
 
-                        numero_point_dist = numero_point_dist + 1
-
+                        End If
+                    Loop Until str Is Nothing
+                    If numero_point_dist > 99 Then
+                        MessageBox.Show("Attention vous avez plus de 100 points, envoi distances uniquement!")
                     End If
-                Loop Until str Is Nothing
-                If numero_point_dist > 99 Then
-                    MessageBox.Show("Attention vous avez plus de 100 points, envoi distances uniquement!")
-                End If
 
-                objReader.Close()
+                End Using
             Catch Ex As Exception
                 ' error trapping
                 MessageBox.Show(Traduit("echec."))
@@ -261,7 +261,7 @@ Partial Public Class form1
             Case "PK" : Return 2
             Case "CH" : Return 3
             Case "DEPART", "DÉPART", "START" : Return 4
-            Case "ARRIVEE", "ARRIVÉE", "FINISH" : Return 2
+            Case "ARRIVEE", "ARRIVÉE", "FINISH" : Return 5
             Case Else : Return 0
         End Select
     End Function
@@ -429,7 +429,7 @@ Partial Public Class form1
 
                                 ' distance brute sur 32 bits : type de point dans les deux bits hauts (01 CP, 10 PK, 11 CH)
                                 Select Case type_pt_tab(numeroZR.Value, numero_point)
-                                    Case 0 ' AUTO
+                                    Case 0, 4, 5 ' AUTO, DEPART, ARRIVEE
                                         ' The raw distance is in metres with the point type in the
                                         ' two high bits. For example, 12.345 km with type CP gives
                                         ' 12345 Or &H40000000 = 1073754169. DecodeDistanceGps

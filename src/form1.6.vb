@@ -312,74 +312,73 @@ Partial Public Class form1
 
             Try
 
-                Dim MyStream As New System.IO.StreamReader(OpenFileDialog1.FileName)
+                Using MyStream As New System.IO.StreamReader(OpenFileDialog1.FileName)
 
-                distancelist.Items.Clear()
-                latitudelist1.Items.Clear()
-                longitudelist1.Items.Clear()
-                latitudelist2.Items.Clear()
-                longitudelist2.Items.Clear()
-                latitudelist3.Items.Clear()
-                longitudelist3.Items.Clear()
-
-
-                Do
-                    ligne = MyStream.ReadLine()
-                    If ligne IsNot Nothing Then
-                        ' Points become commas before parsing with the current culture, so "1.5"
-                        ' and "1,5" are read the same where the comma is the decimal separator.
-                        ligne = Replace(ligne, ".", ",")
-                        distancelist.Items.Add(ligne)
-                        latitudelist1.Items.Add("0")
-                        longitudelist1.Items.Add("0")
-
-                        distgps.Text = ligne
-                        latitudedec.Text = "0"
-                        longitudedec.Text = "0"
-
-                        latitudedeg.Text = "0"
-                        longitudedeg.Text = "0"
-
-                        latitudeminutedec.Text = "0"
-                        longitudeminutedec.Text = "0"
-
-                        latitudeminute.Text = "0"
-                        longitudeminute.Text = "0"
-
-                        latitudeseconde.Text = "0"
-                        longitudeseconde.Text = "0"
-
-                        latitudelist2.Items.Add("0")
-                        longitudelist2.Items.Add("0")
-
-                        latitudelist3.Items.Add("0")
-                        longitudelist3.Items.Add("0")
-
-                        ' Distance-only rows get zero coordinates in both the lists and the
-                        ' arrays.
-                        latitude_tab(numeroZR.Value, i) = 0
-                        longitude_tab(numeroZR.Value, i) = 0
+                    distancelist.Items.Clear()
+                    latitudelist1.Items.Clear()
+                    longitudelist1.Items.Clear()
+                    latitudelist2.Items.Clear()
+                    longitudelist2.Items.Clear()
+                    latitudelist3.Items.Clear()
+                    longitudelist3.Items.Clear()
 
 
-                        ' Kilometres in the file are stored as metres: "1,234" gives 1234.
-                        distance_gps_tab(numeroZR.Value, i) = 1000 * Convert.ToSingle(distgps.Text)
+                    Do
+                        ligne = MyStream.ReadLine()
+                        If ligne IsNot Nothing Then
+                            ' Points become commas before parsing with the current culture, so "1.5"
+                            ' and "1,5" are read the same where the comma is the decimal separator.
+                            ligne = Replace(ligne, ".", ",")
+                            ' Kilometres in the file are stored as metres: "1,234" gives 1234. A line
+                            ' that is not a number throws before its row is added.
+                            distance_gps_tab(numeroZR.Value, i) = 1000 * Convert.ToSingle(ligne)
+                            distancelist.Items.Add(ligne)
+                            latitudelist1.Items.Add("0")
+                            longitudelist1.Items.Add("0")
 
-                        i = i + 1
+                            distgps.Text = ligne
+                            latitudedec.Text = "0"
+                            longitudedec.Text = "0"
+
+                            latitudedeg.Text = "0"
+                            longitudedeg.Text = "0"
+
+                            latitudeminutedec.Text = "0"
+                            longitudeminutedec.Text = "0"
+
+                            latitudeminute.Text = "0"
+                            longitudeminute.Text = "0"
+
+                            latitudeseconde.Text = "0"
+                            longitudeseconde.Text = "0"
+
+                            latitudelist2.Items.Add("0")
+                            longitudelist2.Items.Add("0")
+
+                            latitudelist3.Items.Add("0")
+                            longitudelist3.Items.Add("0")
+
+                            ' Distance-only rows get zero coordinates in both the lists and the
+                            ' arrays.
+                            latitude_tab(numeroZR.Value, i) = 0
+                            longitude_tab(numeroZR.Value, i) = 0
+
+                            i = i + 1
+                        End If
+
+                    Loop Until ligne Is Nothing
+                    ' This only warns. The rows are kept, and sending later refuses any zone with more
+                    ' than 400 points.
+                    If i > MAX_POINTS_ENVOI_RECOS Then
+                        MessageBox.Show(Traduit("Attention vous avez plus de {0} points (maximum accepte par l'DRATETIA), reduisez leur nombre!", MAX_POINTS_ENVOI_RECOS))
                     End If
-
-                Loop Until ligne Is Nothing
-                ' This only warns. The rows are kept, and sending later refuses any zone with more
-                ' than 400 points.
-                If i > MAX_POINTS_ENVOI_RECOS Then
-                    MessageBox.Show(Traduit("Attention vous avez plus de {0} points (maximum accepte par l'DRATETIA), reduisez leur nombre!", MAX_POINTS_ENVOI_RECOS))
-                End If
-                MyStream.Close()
+                End Using
             Catch ex As Exception
                 MessageBox.Show(Traduit("echec."))
                 MessageBox.Show(ex.Message)
             End Try
 
-            ' The count comes from the list, so after an error partway the rows added before it
+            ' The count comes from the list, so after an error partway the rows read before it
             ' are kept and counted.
             num_chang1 = distancelist.Items.Count - 1
             num_chang1max = num_chang1
@@ -501,67 +500,67 @@ Partial Public Class form1
 
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             Try
-                Dim MyStream As New System.IO.StreamReader(OpenFileDialog1.FileName)
+                Using MyStream As New System.IO.StreamReader(OpenFileDialog1.FileName)
 
-                Dim num As Integer = Convert.ToInt32(numeroZR.Value)
-                liste_moy.Items.Clear()
-                liste_dist.Items.Clear()
+                    Dim num As Integer = Convert.ToInt32(numeroZR.Value)
+                    liste_moy.Items.Clear()
+                    liste_dist.Items.Clear()
 
-                Dim k As Integer
+                    Dim k As Integer
 
 
-                ' The 70 slots of the selected zone are cleared first, so a shorter file leaves no
-                ' values from the previous one.
-                For k = 0 To 69
-                    distance_tab(num, k) = 0
-                    moyenne_tab(num, k) = 0
+                    ' The 70 slots of the selected zone are cleared first, so a shorter file leaves no
+                    ' values from the previous one.
+                    For k = 0 To 69
+                        distance_tab(num, k) = 0
+                        moyenne_tab(num, k) = 0
 
-                Next
+                    Next
 
-                Do
-                    ligne = MyStream.ReadLine()
-                    If ligne IsNot Nothing Then
-                        ' The limit is checked before a line is parsed. A 71st line shows the
-                        ' warning and keeps the first 70, which also keeps the Byte counter from
-                        ' overflowing.
-                        If num_mes > 69 Then
-                            MessageBox.Show(Traduit("Attention vous avez atteint la limite de 70 moyennes recharger le fichier avec moins de moyennes"))
-                            Exit Do
+                    Do
+                        ligne = MyStream.ReadLine()
+                        If ligne IsNot Nothing Then
+                            ' The limit is checked before a line is parsed. A 71st line shows the
+                            ' warning and keeps the first 70, which also keeps the Byte counter from
+                            ' overflowing.
+                            If num_mes > 69 Then
+                                MessageBox.Show(Traduit("Attention vous avez atteint la limite de 70 moyennes recharger le fichier avec moins de moyennes"))
+                                Exit Do
+                            End If
+
+                            ' The separator is chosen in the order ";", "/", ",". With a comma
+                            ' separator, decimals must use a point, and fields after the second are
+                            ' ignored.
+                            If ligne.Contains(";") Then
+                                tableau = ligne.Split(";"c)
+                            ElseIf ligne.Contains("/") Then
+                                tableau = ligne.Split("/"c)
+                            Else
+                                tableau = ligne.Split(","c) ' fallback CSV americain
+                            End If
+                            ' Lines with fewer than two fields are skipped and not counted.
+                            If tableau.Length >= 2 Then
+                                ' Column 0 is the distance in km and column 1 the average: "12.5;45.2"
+                                ' stores 12500 and 4520.
+                                tableau(0) = Replace(tableau(0).Trim(), ".", ",")
+                                tableau(1) = Replace(tableau(1).Trim(), ".", ",")
+                                ' A field that is not a number throws before its row is added.
+                                distance_tab(num, num_mes) = 1000 * Convert.ToSingle(tableau(0))
+                                moyenne_tab(num, num_mes) = 100 * Convert.ToSingle(tableau(1))
+                                liste_moy.Items.Add(tableau(1))
+                                liste_dist.Items.Add(tableau(0))
+
+                                moyenne_text.Text = tableau(1)
+                                distance_text.Text = tableau(0)
+
+
+                                num_mes = num_mes + 1
+                            End If
+
                         End If
+                    Loop Until ligne Is Nothing
 
-                        ' The separator is chosen in the order ";", "/", ",". With a comma
-                        ' separator, decimals must use a point, and fields after the second are
-                        ' ignored.
-                        If ligne.Contains(";") Then
-                            tableau = ligne.Split(";"c)
-                        ElseIf ligne.Contains("/") Then
-                            tableau = ligne.Split("/"c)
-                        Else
-                            tableau = ligne.Split(","c) ' fallback CSV americain
-                        End If
-                        ' Lines with fewer than two fields are skipped and not counted.
-                        If tableau.Length >= 2 Then
-                            ' Column 0 is the distance in km and column 1 the average: "12.5;45.2"
-                            ' stores 12500 and 4520.
-                            tableau(0) = Replace(tableau(0).Trim(), ".", ",")
-                            tableau(1) = Replace(tableau(1).Trim(), ".", ",")
-                            liste_moy.Items.Add(tableau(1))
-                            liste_dist.Items.Add(tableau(0))
-
-                            moyenne_text.Text = tableau(1)
-                            distance_text.Text = tableau(0)
-
-                            distance_tab(num, num_mes) = 1000 * Convert.ToSingle(distance_text.Text)
-                            moyenne_tab(num, num_mes) = 100 * Convert.ToSingle(moyenne_text.Text)
-
-
-                            num_mes = num_mes + 1
-                        End If
-
-                    End If
-                Loop Until ligne Is Nothing
-
-                MyStream.Close()
+                End Using
             Catch ex As Exception
                 MessageBox.Show(Traduit("echec."))
                 MessageBox.Show(ex.Message)

@@ -87,7 +87,7 @@ Public Class DonneesTests
     <Fact>
     Public Sub EnregistrerLaZrSeRelitALIdentique()
         Using appli As New Appli()
-            appli.Poster(Recos("0|48.1|2.1|DEPART", "1.25|||CP", "2.5|48.12|2.12|PK"))
+            appli.Poster(Recos("0|48.1|2.1|DEPART", "1.25|||CP", "2.5|48.12|2.12|ARRIVEE"))
             Dim chemin = Path.Combine(dossier, "zr.csv")
             appli.Fichiers.Enqueue(chemin)
             appli.Poster("save-combined-recos")
@@ -95,8 +95,8 @@ Public Class DonneesTests
             appli.Fichiers.Enqueue(chemin)
             appli.Poster("open-combined-recos")
             appli.Attendre("setCombinedRecoFileFromVB(""zr.csv"")")
-            Assert.Equal({"2.1000000,48.1000000,0.000,DEPART", "0.0000000,0.0000000,1.250,CP", "2.1200000,48.1200000,2.500,PK"}, File.ReadAllLines(chemin))
-            Assert.Equal(TROIS_POINTS, appli.Attendre("setRecosFromVB("))
+            Assert.Equal({"2.1000000,48.1000000,0.000,DEPART", "0.0000000,0.0000000,1.250,CP", "2.1200000,48.1200000,2.500,ARRIVEE"}, File.ReadAllLines(chemin))
+            Assert.Equal(TROIS_POINTS.Replace("PK", "ARRIVEE"), appli.Attendre("setRecosFromVB("))
         End Using
     End Sub
 
@@ -141,6 +141,11 @@ Public Class DonneesTests
             appli.Poster("open-recos-dist-only")
             Assert.Equal("setRecosFromVB([{""dist"":""0.500"",""lat"":"""",""lng"":"""",""type"":""AUTO""},{""dist"":""1.750"",""lat"":"""",""lng"":"""",""type"":""AUTO""}]);",
                          appli.Attendre("setRecosFromVB("))
+            ' A line that is not a number fails the load; the rows read before it stay, it does not.
+            appli.Fichiers.Enqueue(Fichier("dist-deux.txt", "0.25", "deux", "3"))
+            appli.Poster("open-recos-dist-only")
+            appli.AttendreBoite("echec.")
+            Assert.Equal("setRecosFromVB([{""dist"":""0.250"",""lat"":"""",""lng"":"""",""type"":""AUTO""}]);", appli.Attendre("setRecosFromVB("))
         End Using
     End Sub
 
@@ -158,6 +163,11 @@ Public Class DonneesTests
             Dim script = appli.Attendre("setMoyennesFromVB(")
             Assert.Equal(70, script.Split({"changement"}, StringSplitOptions.None).Length - 1)
             Assert.Contains("{""changement"":70,""dist"":""69.000"",""moyenne"":""40.00""}]);", script)
+            appli.Attendre("setMoyennesFromVB(")
+            appli.Fichiers.Enqueue(Fichier("moy-deux.txt", "1;50", "deux;40"))
+            appli.Poster("open-average-file")
+            appli.AttendreBoite("echec.")
+            Assert.Equal("setMoyennesFromVB([{""changement"":1,""dist"":""1.000"",""moyenne"":""50.00""}]);", appli.Attendre("setMoyennesFromVB("))
         End Using
     End Sub
 
@@ -174,6 +184,8 @@ Public Class DonneesTests
 
     <Fact>
     Public Sub LesTableauxDeLaPageRefusentCeQueLeCodeRefuse()
+        Dim pointsAvant = "setRecosFromVB([{""dist"":""0.500"",""lat"":""48.1000000"",""lng"":""2.1000000"",""type"":""CP""}]);"
+        Dim moyennesAvant = "setMoyennesFromVB([{""changement"":1,""dist"":""0.000"",""moyenne"":""50.00""}]);"
         Using appli As New Appli()
             appli.Poster(Recos("0.5|48.1|2.1|CP"))
             appli.Poster("{""action"":""moyennes-updated"",""payload"":[{""changement"":1,""dist"":""0"",""moyenne"":""50""}]}")
@@ -183,15 +195,18 @@ Public Class DonneesTests
             appli.Poster("{""action"":""moyennes-updated"",""payload"":[" & String.Join(",", Enumerable.Repeat("{""changement"":1,""dist"":""1"",""moyenne"":""40""}", 71)) & "]}")
             appli.AttendreBoite("Maximum 70 changements de moyenne par ZR.")
             appli.Poster("zr-changed:1")
-            Assert.Equal("setRecosFromVB([{""dist"":""0.500"",""lat"":""48.1000000"",""lng"":""2.1000000"",""type"":""CP""}]);", appli.Attendre("setRecosFromVB("))
-            Assert.Equal("setMoyennesFromVB([{""changement"":1,""dist"":""0.000"",""moyenne"":""50.00""}]);", appli.Attendre("setMoyennesFromVB("))
-            ' A bad value: the program's own message.
+            Assert.Equal(pointsAvant, appli.Attendre("setRecosFromVB("))
+            Assert.Equal(moyennesAvant, appli.Attendre("setMoyennesFromVB("))
+            ' A bad value: the program's own message, and the zone as it was.
             appli.Poster(Recos("1|||AUTO", "-2|||AUTO"))
             appli.AttendreBoite("Erreur message WebView JSON : Distance négative à la ligne 2")
             appli.Poster(Recos("1,5|||AUTO", "deux|||AUTO"))
             appli.AttendreBoite("Erreur message WebView JSON : Valeur numérique invalide : deux")
             appli.Poster("{""action"":""moyennes-updated"",""payload"":[{""changement"":1,""dist"":""1"",""moyenne"":""0""}]}")
             appli.AttendreBoite("Erreur message WebView JSON : Moyenne invalide à la ligne 1")
+            appli.Poster("zr-changed:1")
+            Assert.Equal(pointsAvant, appli.Attendre("setRecosFromVB("))
+            Assert.Equal(moyennesAvant, appli.Attendre("setMoyennesFromVB("))
         End Using
     End Sub
 
