@@ -359,9 +359,10 @@ Partial Public Class form1
                             longitudelist3.Items.Add("0")
 
                             ' Distance-only rows get zero coordinates in both the lists and the
-                            ' arrays.
+                            ' arrays, and the AUTO type.
                             latitude_tab(numeroZR.Value, i) = 0
                             longitude_tab(numeroZR.Value, i) = 0
+                            type_pt_tab(numeroZR.Value, i) = 0
 
                             i = i + 1
                         End If

@@ -137,6 +137,7 @@ Public Class DonneesTests
     <Fact>
     Public Sub OuvrirDesDistancesSeules()
         Using appli As New Appli()
+            appli.Poster(Recos("0.5|48.1|2.1|CP"))
             appli.Fichiers.Enqueue(Fichier("dist.txt", "0.5", "1.75"))
             appli.Poster("open-recos-dist-only")
             Assert.Equal("setRecosFromVB([{""dist"":""0.500"",""lat"":"""",""lng"":"""",""type"":""AUTO""},{""dist"":""1.750"",""lat"":"""",""lng"":"""",""type"":""AUTO""}]);",
