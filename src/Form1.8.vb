@@ -371,7 +371,7 @@ Partial Public Class form1
         ' index, so 2000 digits give indices 0..999. An odd digit count, a bad digit, or fewer
         ' than 2001 bytes throws and ends in the messages below.
         If (OpenFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
-            Dim fs As StreamReader
+            Dim fs As StreamReader = Nothing
             Try
                 fs = New StreamReader(OpenFileDialog1.FileName)
                 Dim HexText As String = fs.ReadLine()

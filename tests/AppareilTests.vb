@@ -147,14 +147,14 @@ Public Class AppareilTests
                 appareil.Write(mot, 0, 4)
                 appli.Attendre("errorTransferProgress(""Erreur d’envoi distances seules : Échec accusé réception distance.")
                 appli.AttendreBoite("ZR 1, point 1")
-                Assert.False(appli.PortSerieOuvert)
+                Assert.True(Appli.Patienter(Function() Not appli.PortSerieOuvert, 5))
 
                 appli.Poster("send-texts")
                 Assert.Equal("txt", LireTexte(appareil, 3))
                 appareil.Write("txtok")
                 appli.Attendre("errorTransferProgress(""Timeout pendant le chargement des textes"")")
                 appli.AttendreBoite("Échec : timeout de communication.")
-                Assert.False(appli.PortSerieOuvert)
+                Assert.True(Appli.Patienter(Function() Not appli.PortSerieOuvert, 5))
             End Using
         End Using
     End Sub

@@ -28,7 +28,7 @@ Public Class Appli
     Private lu As Integer = 0
     Private minuteur As Windows.Forms.Timer
     Private ReadOnly repondus As New HashSet(Of Form)
-    Private ReadOnly client As New WebClient With {.Encoding = Text.Encoding.UTF8}
+    Private ReadOnly client As New ClientSansConnexionGardee With {.Encoding = Text.Encoding.UTF8}
 
     Private Shared Sub DemarrerFilUI()
         If porteur IsNot Nothing Then Exit Sub
@@ -164,6 +164,20 @@ Public Class Appli
     Private Shared Function Controles(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control).SelectMany(Function(x) {x}.Concat(Controles(x)))
     End Function
+
+    ''' <summary>
+    ''' A new connection for each request: Mono's HttpListener drops a kept connection after 15 s
+    ''' idle, and a request sent on it just then ends in "connection reset by peer".
+    ''' </summary>
+    Private Class ClientSansConnexionGardee
+        Inherits WebClient
+
+        Protected Overrides Function GetWebRequest(address As Uri) As WebRequest
+            Dim requete = CType(MyBase.GetWebRequest(address), HttpWebRequest)
+            requete.KeepAlive = False
+            Return requete
+        End Function
+    End Class
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' A capture left running would go on calling the window after it is gone.

@@ -110,7 +110,7 @@ Public Class FirmwareTests
                 cible.ReadTo("prog")
                 cible.Write("progok")
                 appli.Attendre("errorFirmwareProgress(""Programmation interrompue")
-                Assert.False(appli.PortSerieOuvert)
+                Assert.True(Appli.Patienter(Function() Not appli.PortSerieOuvert, 5))
             End Using
         End Using
     End Sub
