@@ -130,20 +130,18 @@ Public Class Appli
     End Sub
 
     Private Sub Repondre(sender As Object, e As EventArgs)
-        ' A dialog is answered once each time it is shown; a file dialog's form serves again.
-        repondus.RemoveWhere(Function(f) Not f.Visible)
         For Each f In Application.OpenForms.Cast(Of Form).ToList()
             If Not f.Visible OrElse repondus.Contains(f) Then Continue For
             Select Case f.GetType().Name
                 Case "MessageBoxForm"
-                    repondus.Add(f)
+                    Retenir(f)
                     Dim texte = CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
                     SyncLock Boites
                         Boites.Add(f.Text & " | " & texte)
                     End SyncLock
                     f.DialogResult = If(Reponses.Count > 0, Reponses.Dequeue(), DialogResult.OK)
                 Case "DialogForm"
-                    repondus.Add(f)
+                    Retenir(f)
                     If Fichiers.Count = 0 Then
                         f.DialogResult = DialogResult.Cancel
                         Continue For
@@ -159,6 +157,20 @@ Public Class Appli
                     CType(f.AcceptButton, Button).PerformClick()
             End Select
         Next
+    End Sub
+
+    ''' <summary>
+    ''' A dialog is answered once each time it is shown. It is forgotten as it hides, not at the next
+    ''' tick: a file dialog's form serves again, and may be shown anew before that tick.
+    ''' </summary>
+    Private Sub Retenir(f As Form)
+        repondus.Add(f)
+        RemoveHandler f.VisibleChanged, AddressOf Oublier
+        AddHandler f.VisibleChanged, AddressOf Oublier
+    End Sub
+
+    Private Sub Oublier(sender As Object, e As EventArgs)
+        If Not CType(sender, Form).Visible Then repondus.Remove(CType(sender, Form))
     End Sub
 
     Private Shared Function Controles(c As Control) As IEnumerable(Of Control)
