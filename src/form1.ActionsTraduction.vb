@@ -14,7 +14,7 @@ Imports System.Security.Cryptography
 Partial Public Class form1
     Inherits Form
 
-#Region "Déclaration des variables (form1.vb)"
+#Region "Déclaration des variables"
 
     ' Langues supportées pour les messages utilisateur (ordre fixe : en, es, it, nl, ca)
 
@@ -23,7 +23,7 @@ Partial Public Class form1
 
 #End Region
 
-#Region "ICI LES SUBS ET FONCTIONS APPELLEES VIA LE GESTIONAIRE DE MESSAGES : (form1.vb)"
+#Region "ICI LES SUBS ET FONCTIONS APPELLEES VIA LE GESTIONAIRE DE MESSAGES"
 
     ' GESTION PORT COM
     ' port : port COM sélectionné 

@@ -9,7 +9,7 @@ Imports GMap.NET.WindowsForms
 Partial Public Class form1
     Inherits Form
 
-    ' ── ScanRapide_V2 : points critiques d'une ZR (algorithme de rétrécissement adaptatif) ──
+    ' ── Points critiques d'une ZR (algorithme de rétrécissement adaptatif) ──
 
     Private Function PointsCritiquesZR(zr As Integer, nbPoints As Integer,
                                        officiels As HashSet(Of Integer)) As HashSet(Of Integer)
@@ -134,7 +134,7 @@ Partial Public Class form1
     End Function
 
 
-    ' ── FIN ScanRapide_V2 ────────────────────────────────────────────────────
+    ' ── FIN points critiques ────────────────────────────────────────────────────
 
     Private Function NombrePointsCarteCourante() As Integer
         Dim zr As Integer = Convert.ToInt32(numeroZR.Value)

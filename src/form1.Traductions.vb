@@ -1,7 +1,7 @@
 Partial Public Class form1
     Inherits Form
 
-#Region "multilingue_1"
+#Region "multilingue"
     ''' <summary>
     ''' Returns the table of user messages in six languages. It is built on the first call and kept
     ''' in tableMessages. Every later call returns that same dictionary object, so a change a caller
