@@ -314,7 +314,7 @@ Partial Public Class form1
             If Not Double.IsNaN(lng) Then lngStr = lng.ToString("0.0000000", invar)
 
 
-            Dim typeLibelle As String = LibelleTypeDepuisCode2(type_pt_tab(numZr, i))
+            Dim typeLibelle As String = LibelleTypeDepuisCode(type_pt_tab(numZr, i))
 
 
             ' A point at exactly 0,0 is sent with empty coordinates, like NaN. The zero-filled

@@ -447,25 +447,6 @@ Partial Public Class form1
         End Select
     End Function
 
-    ''' <summary>
-    ''' Code 0 and any unknown code show as "AUTO".
-    ''' </summary>
-    Private Function LibelleTypeDepuisCode2(ByVal code As Byte) As String
-        Select Case code
-            Case 1
-                Return "CP"
-            Case 2
-                Return "PK"
-            Case 3
-                Return "CH"
-            Case 4
-                Return "DEPART"
-            Case 5
-                Return "ARRIVEE"
-            Case Else
-                Return "AUTO"
-        End Select
-    End Function
     Private Sub AfficherCarteZR(Optional ByVal modeCarte As String = "map")
         If panelCarteOverlay Is Nothing Then
             InitialiserPanneauCarte()
@@ -569,7 +550,7 @@ Partial Public Class form1
             End If
 
             Dim typePoint As Byte = type_pt_tab(ZR, i)
-            Dim libelleType As String = LibelleTypeDepuisCode2(typePoint)
+            Dim libelleType As String = LibelleTypeDepuisCode(typePoint)
             Dim typeMarker As GMarkerGoogleType = MarkerTypeDepuisCodeType(typePoint)
 
             ' The last GPS point gets the stop marker unless it is also the first one or a start
