@@ -332,7 +332,7 @@ Partial Public Class form1
     Private Sub num_point_SelectedIndexChanged(sender As Object, e As EventArgs) Handles num_point.SelectedIndexChanged
 
         modif1 = 1
-        If (_erasePointAlt = 0) Then
+        If (suppression1 = 0) Then
             num_chang1 = num_point.SelectedIndex
             Label13.Text = (num_chang1 + 1)
             distancelist.SelectedIndex = num_chang1
@@ -351,7 +351,7 @@ Partial Public Class form1
 
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles satellite.Click
+    Private Sub satellite_Click(sender As Object, e As EventArgs) Handles satellite.Click
         carte2.MapProvider = GMapProviders.GoogleSatelliteMap
     End Sub
 
@@ -438,7 +438,7 @@ Partial Public Class form1
 
     End Sub
 
-    Private Sub SplitContainer1_Panel1_Paint(sender As Object, e As PaintEventArgs) Handles SplitContainer1.Paint
+    Private Sub SplitContainer1_Paint(sender As Object, e As PaintEventArgs) Handles SplitContainer1.Paint
 
     End Sub
 
@@ -455,7 +455,7 @@ Partial Public Class form1
     Private Sub Mise_zero_rapide()
 
         Dim c As Byte
-        Dim smach As String = ""
+        Dim reponse As String = ""
         WebProgressStart("Mise à zéro rapide DRATETIA")
         Try
 
@@ -476,16 +476,16 @@ Partial Public Class form1
 
             time = 0
 
-            smach = ""
+            reponse = ""
 
             SerialPort1.ReadTimeout = 50000
 
             ' ReadTo drops the "ok" terminator, so the device must send exactly "envdonn" before
             ' it. The wait can last 50 s.
-            smach = SerialPort1.ReadTo("ok")
+            reponse = SerialPort1.ReadTo("ok")
 
-            If smach <> "envdonn" Then
-                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", smach))
+            If reponse <> "envdonn" Then
+                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", reponse))
             End If
             Thread.Sleep(1000)
 
@@ -493,8 +493,7 @@ Partial Public Class form1
 
             For ZR As Integer = 1 To 60
                 WebProgressUpdateThrottled(ZR, 60, 1, 1, "Mise à zéro distance - ZR " & ZR.ToString, False)
-                Dim point As Integer = 0
-                distance_gps_tab(ZR, point) = 0
+                distance_gps_tab(ZR, 0) = 0
                 Dim valeur_zero As Byte() = BitConverter.GetBytes(CUInt(0))
                 SerialPort1.Write(valeur_zero, 0, 4)
 
@@ -519,30 +518,26 @@ Partial Public Class form1
 
             For ZR = 1 To 60
                 WebProgressUpdateThrottled(ZR, 60, 1, 1, "Mise à zéro coordonnées - ZR " & ZR.ToString, False)
-                Dim point As Integer = 0
-                latitude_tab(ZR, point) = 0
-                longitude_tab(ZR, point) = 0
+                latitude_tab(ZR, 0) = 0
+                longitude_tab(ZR, 0) = 0
 
-                Dim point4 As Integer = 0
-                Dim point5 As Integer = 0
-
-                Dim coord4() As Byte = BitConverter.GetBytes(point4)
-                Dim coord5() As Byte = BitConverter.GetBytes(point5)
+                Dim latitudeZero() As Byte = BitConverter.GetBytes(0)
+                Dim longitudeZero() As Byte = BitConverter.GetBytes(0)
 
                 ' Latitude is sent before longitude as two 32-bit zeros, and the 8-byte echo is
                 ' checked in that order.
-                SerialPort1.Write(coord4, 0, 4)
-                SerialPort1.Write(coord5, 0, 4)
+                SerialPort1.Write(latitudeZero, 0, 4)
+                SerialPort1.Write(longitudeZero, 0, 4)
 
                 ' Vérifier que l'DRATETIA a lu correctement (8 octets total)
                 Dim confirmation As Byte() = LireOctetsExactement(SerialPort1, 8)
                 For c = 0 To 3
-                    If confirmation(c) <> coord4(c) Then
+                    If confirmation(c) <> latitudeZero(c) Then
                         Throw New Exception("Échec mise à zéro latitude ZR " & ZR.ToString)
                     End If
                 Next
                 For c = 0 To 3
-                    If confirmation(c + 4) <> coord5(c) Then
+                    If confirmation(c + 4) <> longitudeZero(c) Then
                         Throw New Exception("Échec mise à zéro longitude ZR " & ZR.ToString)
                     End If
                 Next
@@ -610,7 +605,7 @@ Partial Public Class form1
     ''' </summary>
     Private Sub Mise_zero_totale()
 
-        Dim smach As String = ""
+        Dim reponse As String = ""
 
         Dim c As Byte
         WebProgressStart("Mise à zéro totale EEPROM")
@@ -633,12 +628,12 @@ Partial Public Class form1
 
             time = 0
 
-            smach = ""
+            reponse = ""
 
-            smach = SerialPort1.ReadTo("ok")
+            reponse = SerialPort1.ReadTo("ok")
 
-            If smach <> "envdonn" Then
-                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", smach))
+            If reponse <> "envdonn" Then
+                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", reponse))
             End If
             Thread.Sleep(1000)
 
@@ -646,11 +641,11 @@ Partial Public Class form1
             WebProgressStatus("RAZ totale des distances...")
 
             For ZR As Integer = 1 To 60
-                For LW As Integer = 0 To MAX_INDEX_ENVOI_RECOS
-                    WebProgressUpdateThrottled(ZR, 60, LW + 1, MAX_POINTS_ENVOI_RECOS,
-                                               "RAZ distances - ZR " & ZR.ToString & " - point " & (LW + 1).ToString & " / " & MAX_POINTS_ENVOI_RECOS.ToString,
+                For indexPoint As Integer = 0 To MAX_INDEX_ENVOI_RECOS
+                    WebProgressUpdateThrottled(ZR, 60, indexPoint + 1, MAX_POINTS_ENVOI_RECOS,
+                                               "RAZ distances - ZR " & ZR.ToString & " - point " & (indexPoint + 1).ToString & " / " & MAX_POINTS_ENVOI_RECOS.ToString,
                                                False)
-                    distance_gps_tab(ZR, LW) = 0
+                    distance_gps_tab(ZR, indexPoint) = 0
                     Dim valeur_zero As Byte() = BitConverter.GetBytes(CUInt(0))
                     SerialPort1.Write(valeur_zero, 0, 4)
 
@@ -658,7 +653,7 @@ Partial Public Class form1
                     Dim confirmation As Byte() = LireOctetsExactement(SerialPort1, 4)
                     If confirmation(0) <> valeur_zero(0) OrElse confirmation(1) <> valeur_zero(1) OrElse
                        confirmation(2) <> valeur_zero(2) OrElse confirmation(3) <> valeur_zero(3) Then
-                        Throw New Exception("Échec RAZ totale distance." & vbCrLf & "ZR " & ZR.ToString & ", point " & (LW + 1).ToString)
+                        Throw New Exception("Échec RAZ totale distance." & vbCrLf & "ZR " & ZR.ToString & ", point " & (indexPoint + 1).ToString)
                     End If
                 Next
 
@@ -675,35 +670,32 @@ Partial Public Class form1
             WebProgressStatus("RAZ totale des coordonnées GPS...")
 
             For ZR = 1 To 60
-                For LW As Integer = 0 To MAX_INDEX_ENVOI_RECOS
-                    WebProgressUpdateThrottled(ZR, 60, LW + 1, MAX_POINTS_ENVOI_RECOS,
-                                               "RAZ coordonnées - ZR " & ZR.ToString & " - point " & (LW + 1).ToString & " / " & MAX_POINTS_ENVOI_RECOS.ToString,
+                For indexPoint As Integer = 0 To MAX_INDEX_ENVOI_RECOS
+                    WebProgressUpdateThrottled(ZR, 60, indexPoint + 1, MAX_POINTS_ENVOI_RECOS,
+                                               "RAZ coordonnées - ZR " & ZR.ToString & " - point " & (indexPoint + 1).ToString & " / " & MAX_POINTS_ENVOI_RECOS.ToString,
                                                False)
                     ' The 10 ms pause adds up: with 100 points per zone, 60 zones add 60 s to this
                     ' phase.
                     Thread.Sleep(10)
-                    latitude_tab(ZR, LW) = 0
-                    longitude_tab(ZR, LW) = 0
+                    latitude_tab(ZR, indexPoint) = 0
+                    longitude_tab(ZR, indexPoint) = 0
 
-                    Dim point4 As Integer = 0
-                    Dim point5 As Integer = 0
+                    Dim latitudeZero() As Byte = BitConverter.GetBytes(0)
+                    Dim longitudeZero() As Byte = BitConverter.GetBytes(0)
 
-                    Dim coord4() As Byte = BitConverter.GetBytes(point4)
-                    Dim coord5() As Byte = BitConverter.GetBytes(point5)
-
-                    SerialPort1.Write(coord4, 0, 4)
-                    SerialPort1.Write(coord5, 0, 4)
+                    SerialPort1.Write(latitudeZero, 0, 4)
+                    SerialPort1.Write(longitudeZero, 0, 4)
 
                     ' Vérifier que l'DRATETIA a lu correctement (8 octets total)
                     Dim confirmation As Byte() = LireOctetsExactement(SerialPort1, 8)
                     For c = 0 To 3
-                        If confirmation(c) <> coord4(c) Then
-                            Throw New Exception("Échec RAZ totale latitude." & vbCrLf & "ZR " & ZR.ToString & ", point " & (LW + 1).ToString)
+                        If confirmation(c) <> latitudeZero(c) Then
+                            Throw New Exception("Échec RAZ totale latitude." & vbCrLf & "ZR " & ZR.ToString & ", point " & (indexPoint + 1).ToString)
                         End If
                     Next
                     For c = 0 To 3
-                        If confirmation(c + 4) <> coord5(c) Then
-                            Throw New Exception("Échec RAZ totale longitude." & vbCrLf & "ZR " & ZR.ToString & ", point " & (LW + 1).ToString)
+                        If confirmation(c + 4) <> longitudeZero(c) Then
+                            Throw New Exception("Échec RAZ totale longitude." & vbCrLf & "ZR " & ZR.ToString & ", point " & (indexPoint + 1).ToString)
                         End If
                     Next
                 Next
@@ -726,12 +718,12 @@ Partial Public Class form1
                 num_chang1_tab(ZR) = 0
                 ' Local arrays are cleared up to MAX_INDEX_AFFICHAGE_RECOS, which is a separate
                 ' bound from the range sent to the device.
-                For LW As Integer = 0 To MAX_INDEX_AFFICHAGE_RECOS
-                    distance_gps_tab(ZR, LW) = 0
-                    distance_gps_brut_tab(ZR, LW) = 0
-                    latitude_tab(ZR, LW) = 0
-                    longitude_tab(ZR, LW) = 0
-                    type_pt_tab(ZR, LW) = 0
+                For indexPoint As Integer = 0 To MAX_INDEX_AFFICHAGE_RECOS
+                    distance_gps_tab(ZR, indexPoint) = 0
+                    distance_gps_brut_tab(ZR, indexPoint) = 0
+                    latitude_tab(ZR, indexPoint) = 0
+                    longitude_tab(ZR, indexPoint) = 0
+                    type_pt_tab(ZR, indexPoint) = 0
                 Next
 
             Next

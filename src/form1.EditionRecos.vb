@@ -361,8 +361,8 @@ Partial Public Class form1
 
     Private Sub liste_dist_selectedindexchanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles liste_dist.SelectedIndexChanged
         modif = 1
-        ' While _erasePoint is set, selection changes do not load values into the edit boxes.
-        If _erasePoint = 0 Then
+        ' While suppression is set, selection changes do not load values into the edit boxes.
+        If suppression = 0 Then
             num_chang = liste_dist.SelectedIndex
             If num_chang <> -1 Then
                 ' Setting the other list fires its handler, which selects the same index again. No
@@ -381,7 +381,7 @@ Partial Public Class form1
 
     Private Sub liste_moy_selectedindexchanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles liste_moy.SelectedIndexChanged
         modif = 1
-        If _erasePoint = 0 Then
+        If suppression = 0 Then
             num_chang = liste_moy.SelectedIndex
             If num_chang <> -1 Then
                 liste_dist.SelectedIndex = num_chang

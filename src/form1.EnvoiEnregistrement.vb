@@ -17,10 +17,10 @@ Partial Public Class form1
         num_point.TopIndex = distancelist.TopIndex
         distancelist.TopIndex = latitudelist1.TopIndex
 
-        ' Button3 sets _erasePointAlt to 1 while it removes rows, because RemoveAt and
+        ' Button3 sets suppression1 to 1 while it removes rows, because RemoveAt and
         ' ClearSelected raise this event and would otherwise re-select every list at an index that
         ' no longer matches.
-        If _erasePointAlt = 0 Then
+        If suppression1 = 0 Then
             ' The lists are parallel, so this list's index is the same row in all of them.
             num_chang1 = longitudelist3.SelectedIndex
             Label13.Text = num_chang1 + 1
@@ -38,7 +38,7 @@ Partial Public Class form1
 
     '-----------------effacer les moyennes--------------------
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
-        _erasePointAlt = 1
+        suppression1 = 1
 
         num_chang1 = latitudelist1.SelectedIndex
         If num_chang1 >= 0 Then
@@ -76,7 +76,7 @@ Partial Public Class form1
             PointTotalLabel.Text = distancelist.Items.Count
             point_tot = distancelist.Items.Count
         End If
-        _erasePointAlt = 0
+        suppression1 = 0
 
         ' effacer recommandation
         num_chang1 = distancelist.Items.Count - 1

@@ -80,7 +80,7 @@ Partial Public Class form1
                     ' While this is 1, the SelectedIndexChanged handlers skip their body.
                     ' Overwriting items and clearing the selections below then neither reloads the
                     ' fields nor moves num_chang1 to -1 in the middle of the update.
-                    _erasePointAlt = 1 'neutralise l'evenement changement d'index de la listbox 
+                    suppression1 = 1 'neutralise l'evenement changement d'index de la listbox 
                     ' Replace mode writes at num_chang1, the index the list handlers took from
                     ' SelectedIndex, in every parallel list, so all lists keep the same item at
                     ' the same position.
@@ -118,11 +118,11 @@ Partial Public Class form1
                     longitude_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (Convert.ToSingle(longitudedec.Text))
                     distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     ' This reset must come after the ClearSelected calls above. Each list handler
-                    ' sets modif1 to 1 before it tests _erasePointAlt, so without it the next
+                    ' sets modif1 to 1 before it tests suppression1, so without it the next
                     ' click would still replace a point instead of appending one.
                     modif1 = 0
                 End If
-                _erasePointAlt = 0 'lance l'evenement changement d'index de la listbox
+                suppression1 = 0 'lance l'evenement changement d'index de la listbox
 
                 ' Shown 1-based. After an append num_chang1 is the new point's index, so this
                 ' shows its number.
@@ -172,7 +172,7 @@ Partial Public Class form1
                         distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     End If
                 Else
-                    _erasePointAlt = 1
+                    suppression1 = 1
                     latitudelist2.Items.Item(num_chang1) = latitudedeg.Text & "' " & latitudeminute.Text & "' " & latitudeseconde.Text & "'"
                     longitudelist2.Items.Item(num_chang1) = longitudedeg.Text & "' " & longitudeminute.Text & "' " & longitudeseconde.Text & "'"
                     ' In replace mode the typed minutes and seconds are kept as entered; only the
@@ -202,7 +202,7 @@ Partial Public Class form1
                     distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     modif1 = 0
                 End If
-                _erasePointAlt = 0
+                suppression1 = 0
                 Label13.Text = num_chang1 + 1
                 PointTotalLabel.Text = distancelist.Items.Count
                 num_chang1_tab(Convert.ToInt32(numeroZR.Value)) = num_chang1max
@@ -246,7 +246,7 @@ Partial Public Class form1
                         distance_gps_tab(Convert.ToInt32(numeroZR.Value), num_chang1) = (1000 * (Convert.ToSingle(distgps.Text)))
                     End If
                 Else
-                    _erasePointAlt = 1
+                    suppression1 = 1
                     latitudelist3.Items.Item(num_chang1) = latitudedeg.Text & "' " & latitudeminutedec.Text
                     longitudelist3.Items.Item(num_chang1) = longitudedeg.Text & "' " & longitudeminutedec.Text
                     latitudedec.Text = (latitudedeg.Text) + (latitudeminutedec.Text) / 60
@@ -281,7 +281,7 @@ Partial Public Class form1
 
                 End If
 
-                _erasePointAlt = 0
+                suppression1 = 0
 
                 Label13.Text = num_chang1 + 1
                 PointTotalLabel.Text = distancelist.Items.Count
@@ -317,8 +317,8 @@ Partial Public Class form1
             RadioButton2.Visible = False
         End If
 
-        ' _erasePointAlt is a Byte; False converts to 0, so any nonzero value skips the block.
-        If _erasePointAlt = False Then
+        ' suppression1 is a Byte; False converts to 0, so any nonzero value skips the block.
+        If suppression1 = False Then
             num_chang1 = latitudelist1.SelectedIndex
             Label13.Text = num_chang1 + 1
             ' -1 arrives when a selection is cleared; using it as an item index would throw.
@@ -358,7 +358,7 @@ Partial Public Class form1
     Private Sub longitudelist1_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles longitudelist1.SelectedIndexChanged
 
         modif1 = 1
-        If _erasePointAlt = False Then
+        If suppression1 = False Then
             num_chang1 = longitudelist1.SelectedIndex
             Label13.Text = num_chang1 + 1
             latitudelist1.SelectedIndex = num_chang1
@@ -380,7 +380,7 @@ Partial Public Class form1
     Private Sub distancelist_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles distancelist.SelectedIndexChanged
 
         modif1 = 1
-        If _erasePointAlt = False Then
+        If suppression1 = False Then
             num_chang1 = distancelist.SelectedIndex
             Label13.Text = num_chang1 + 1
             latitudelist1.SelectedIndex = num_chang1
@@ -398,7 +398,7 @@ Partial Public Class form1
     Private Sub latitudelist2_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles latitudelist2.SelectedIndexChanged
 
         modif1 = 1
-        If _erasePointAlt = False Then
+        If suppression1 = False Then
             num_chang1 = latitudelist2.SelectedIndex
             Label13.Text = num_chang1 + 1
             distancelist.SelectedIndex = num_chang1
@@ -416,7 +416,7 @@ Partial Public Class form1
     Private Sub longitudelist2_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles longitudelist2.SelectedIndexChanged
 
         modif1 = 1
-        If _erasePointAlt = False Then
+        If suppression1 = False Then
             num_chang1 = longitudelist2.SelectedIndex
             Label13.Text = num_chang1 + 1
             distancelist.SelectedIndex = num_chang1
@@ -434,7 +434,7 @@ Partial Public Class form1
     Private Sub latitudelist3_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles latitudelist3.SelectedIndexChanged
 
         modif1 = 1
-        If _erasePointAlt = False Then
+        If suppression1 = False Then
             num_chang1 = latitudelist3.SelectedIndex
             Label13.Text = num_chang1 + 1
             distancelist.SelectedIndex = num_chang1

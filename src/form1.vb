@@ -18,8 +18,8 @@ Partial Public Class form1
     Dim num_chang As Integer = -1 ' index du point récent sélectionné
     Dim num_chang1 As Integer = -1 ' index du point sélectionné tous points confondus sauf la ZR en cours
     Dim num_chang1max As Integer ' nombre de points tous points confondus - 1
-    Dim _erasePoint As Byte = 0 ' 1 si suppression d'un point récent
-    Dim _erasePointAlt As Byte = 0 ' 1 si suppression d'un point moyen ou enregistré
+    Dim suppression As Byte = 0 ' 1 si suppression d'un point récent
+    Dim suppression1 As Byte = 0 ' 1 si suppression d'un point moyen ou enregistré
     Dim modif As Byte = 0 ' 1 si modification du point récent
     Dim modif1 As Byte = 0 ' 1 si modification du point moyen ou enregistré
     Dim type_coord As Byte = 1 ' 0 en degrés décimaux, 1 en degrés minutes secondes, 2 en degrés minutes décimaux
