@@ -383,16 +383,16 @@ Partial Public Class form1
 
     Private Sub envoi_fichier_combine()
 
-        Dim afc As Byte
+        Dim indexOctet As Byte
         Dim recep As String = ""
 
         WebProgressStart(Traduit("Envoi fichier combiné vers DRATETIA"))
 
         Try
 
-            For zr_ As Integer = 1 To 60
+            For zr As Integer = 1 To 60
                 ' This only warns, once. The actual truncation happens in PointsAEnvoyer.
-                If num_chang1_tab(zr_) > MAX_INDEX_ENVOI_RECOS Then
+                If num_chang1_tab(zr) > MAX_INDEX_ENVOI_RECOS Then
                     MessageBox.Show(Traduit("Une ou plusieurs ZR contiennent plus de {0} points." & Chr(13) & Chr(10) _
                  & "Seuls les {0} premiers points de chaque ZR seront envoyés à l'DRATETIA.", MAX_POINTS_ENVOI_RECOS), Traduit("Envoi fichier combiné"), MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit For
@@ -441,7 +441,7 @@ Partial Public Class form1
 
                     Dim newDistValue As UInt32 = 0
                     ' The -1 sentinel sends a distance of 0.
-                    If ptIdx >= 0 Then newDistValue = ValeurBruteDistanceGps(CLng(distance_gps_tab(zr, ptIdx)), type_pt_tab(zr, ptIdx))
+                    If ptIdx >= 0 Then newDistValue = ValeurBruteDistanceGps(distance_gps_tab(zr, ptIdx), type_pt_tab(zr, ptIdx))
                     ' BitConverter uses the machine's byte order, little-endian on Windows
                     ' x86/x64. The echo is checked byte by byte in the order written.
                     Dim newDistBytes As Byte() = BitConverter.GetBytes(newDistValue)
@@ -504,13 +504,13 @@ Partial Public Class form1
                     ' The 8-byte echo is latitude first, then longitude, matching the write order.
                     Dim ackGPS As Byte() = LireOctetsExactement(SerialPort1, 8)
                     NoterJournal("coordonnées ZR " & zr & " point " & (k + 1) & " : écho " & BitConverter.ToString(ackGPS))
-                    For afc = 0 To 3
-                        If latBytes(afc) <> ackGPS(afc) Then
+                    For indexOctet = 0 To 3
+                        If latBytes(indexOctet) <> ackGPS(indexOctet) Then
                             Throw New Exception(Traduit("Échec accusé réception latitude." & vbCrLf & "ZR {0}, point {1}", zr, k + 1))
                         End If
                     Next
-                    For afc = 0 To 3
-                        If lonBytes(afc) <> ackGPS(afc + 4) Then
+                    For indexOctet = 0 To 3
+                        If lonBytes(indexOctet) <> ackGPS(indexOctet + 4) Then
                             Throw New Exception(Traduit("Échec accusé réception longitude." & vbCrLf & "ZR {0}, point {1}", zr, k + 1))
                         End If
                     Next

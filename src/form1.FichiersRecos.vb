@@ -304,7 +304,7 @@ Partial Public Class form1
         Dim datasplit() As String
         Dim numero_point As Integer = 0
         Dim i As Integer
-        Dim ajouteCapacitePoints As Boolean = False  ' avertissement : trop de points pour l'envoi DRATETIA
+        Dim trouve_tropPourEnvoi As Boolean = False  ' avertissement : trop de points pour l'envoi DRATETIA
         Dim trouve_tropDePoints As Boolean = False   ' avertissement : trop de points pour l'affichage
 
         ' A CST file holds all the ZR and is read by lire_fichier_cst. The per-ZR reset and
@@ -358,7 +358,7 @@ Partial Public Class form1
                                     Exit Do
                                 End If
                                 If numero_point >= MAX_POINTS_ENVOI_RECOS Then
-                                    ajouteCapacitePoints = True
+                                    trouve_tropPourEnvoi = True
                                 End If
 
                                 Dim lon_s As String = datasplit(0).Trim()   ' les décimales sont en point dans le fichier
@@ -452,7 +452,7 @@ Partial Public Class form1
                 Loop Until s Is Nothing
             End Using
 
-            If ajouteCapacitePoints Then
+            If trouve_tropPourEnvoi Then
                 MessageBox.Show(Traduit("Cette ZR contient plus de {0} points." & vbCrLf & "Les points supplémentaires sont affichés dans le tableau et sur la carte." & vbCrLf & "Seuls les {0} premiers points seront envoyés à l'DRATETIA.", MAX_POINTS_ENVOI_RECOS))
             End If
             If trouve_tropDePoints Then

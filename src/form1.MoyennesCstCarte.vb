@@ -20,7 +20,7 @@ Partial Public Class form1
     ''' at the first value the device fails to echo.
     ''' </summary>
     Private Sub envoi_moyennes(Optional ByVal envoyerToutesZr As Boolean = False, Optional ByVal razUneLigneParZr As Boolean = False)
-        Dim fin_moy As String = ""
+        Dim reponse As String = ""
         Dim dernier_index_moy As Integer = 0
 
         ' Finds the highest ZR (1 to 60) to send. When all ZRs are sent, this is 60.
@@ -66,14 +66,14 @@ Partial Public Class form1
 
             SerialPort1.Write("moy")
             time = 0
-            fin_moy = ""
+            reponse = ""
             SerialPort1.ReadTimeout = 50000
             ' ReadTo strips the "ok" terminator, so the device must answer exactly "envmoyd"
             ' before it. With no answer within 50 s, a TimeoutException is raised.
-            fin_moy = SerialPort1.ReadTo("ok")
+            reponse = SerialPort1.ReadTo("ok")
 
-            If fin_moy <> "envmoyd" Then
-                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", fin_moy))
+            If reponse <> "envmoyd" Then
+                Throw New Exception(Traduit("Réponse inattendue de l’DRATETIA : {0}", reponse))
             End If
 
             Thread.Sleep(1000)
@@ -524,8 +524,8 @@ Partial Public Class form1
         overlayEpingles.Markers.Clear()
         carte2.Overlays.Clear()
 
-        Dim pointsATraiter As New HashSet(Of Integer)()
-        Dim pointsCritiquesNouveaux As HashSet(Of Integer) = PointsCritiquesZR(ZR, nbPoints, pointsATraiter)
+        Dim pointsOfficiels As New HashSet(Of Integer)()
+        Dim pointsCritiquesNouveaux As HashSet(Of Integer) = PointsCritiquesZR(ZR, nbPoints, pointsOfficiels)
 
         Dim dernierPointAvecGps As Integer = -1
 
@@ -579,9 +579,9 @@ Partial Public Class form1
             markerPoint.ToolTip.Stroke = System.Drawing.Pens.Black
             markerPoint.ToolTipMode = MarkerTooltipMode.Always
 
-            If pointsCritiquesNouveaux.Contains(i) OrElse pointsATraiter.Contains(i) Then
-                Dim pointTraitConnu As Boolean = pointsATraiter.Contains(i)
-                overlayEpingles.Markers.Add(New HaloEpingleMarker(New PointLatLng(latitude_tab(ZR, i), longitude_tab(ZR, i)), pointTraitConnu))
+            If pointsCritiquesNouveaux.Contains(i) OrElse pointsOfficiels.Contains(i) Then
+                Dim officiel As Boolean = pointsOfficiels.Contains(i)
+                overlayEpingles.Markers.Add(New HaloEpingleMarker(New PointLatLng(latitude_tab(ZR, i), longitude_tab(ZR, i)), officiel))
                 markerPoint.ToolTipText &= vbCrLf & Traduit("Épingle : le GPS peut s'y tromper")
             End If
 

@@ -213,9 +213,9 @@ Partial Public Class form1
 
         ' Largeur max. de chaque texte = longueur du français ; les autres
         ' langues y sont ajustées (pas de découpage automatique)
-        Dim largeurs(nbTextes) As Integer
-        ' largeurs has nbTextes + 1 entries: the start offset of each text inside a language
-        ' block, then the block length. Despite the name, these are offsets, not widths.
+        Dim decalages(nbTextes) As Integer
+        ' decalages has nbTextes + 1 entries: the start offset of each text inside a language
+        ' block, then the block length.
         Dim debut As Integer = 0
         For t As Integer = 0 To nbTextes - 1
             Dim w As Integer = lignesTextes(t)(0).Length
@@ -230,12 +230,12 @@ Partial Public Class form1
                 ' enough for all of them.
                 lignesTextes(t)(l) = lignesTextes(t)(l).PadRight(w)
             Next
-            largeurs(t) = debut
+            decalages(t) = debut
             ' Each text takes its width plus one separator byte; debut ends as the length of one
             ' language block.
             debut += w + 1
         Next
-        largeurs(nbTextes) = debut
+        decalages(nbTextes) = debut
 
         ' Size is a 16-byte header, then 2 bytes per offset (one per text plus the end offset),
         ' then one block of debut bytes per language. Three texts of widths 5, 10 and 21 in two
@@ -255,8 +255,8 @@ Partial Public Class form1
         image(8) = CByte(nbLangues)
         ' Runs up to nbTextes inclusive so that the final end offset is written too.
         For t As Integer = 0 To nbTextes
-            image(16 + 2 * t) = CByte(largeurs(t) And 255)
-            image(17 + 2 * t) = CByte((largeurs(t) >> 8) And 255)
+            image(16 + 2 * t) = CByte(decalages(t) And 255)
+            image(17 + 2 * t) = CByte((decalages(t) >> 8) And 255)
         Next
         ' Text blocks start right after the offset table; language l starts l * debut bytes
         ' further on. All languages share the same offsets.
@@ -266,7 +266,7 @@ Partial Public Class form1
                 Dim octets As Byte() = System.Text.Encoding.ASCII.GetBytes(lignesTextes(t)(l))
                 ' Each text is followed by one byte that nothing writes, so it stays at the zero
                 ' the array was created with and separates this text from the next.
-                Array.Copy(octets, 0, image, pos + l * debut + largeurs(t), octets.Length)
+                Array.Copy(octets, 0, image, pos + l * debut + decalages(t), octets.Length)
             Next
         Next
 

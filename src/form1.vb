@@ -22,7 +22,7 @@ Partial Public Class form1
     Dim suppression1 As Byte = 0 ' 1 si suppression d'un point moyen ou enregistré
     Dim modif As Byte = 0 ' 1 si modification du point récent
     Dim modif1 As Byte = 0 ' 1 si modification du point moyen ou enregistré
-    Dim type_coord As Byte = 1 ' 0 en degrés décimaux, 1 en degrés minutes secondes, 2 en degrés minutes décimaux
+    Dim type_coord As Byte = 1 ' 1 en degrés décimaux, 2 en degrés minutes secondes, 3 en degrés minutes décimaux
     Dim num_chang1_tab(60) As Integer
 
     ' Position des points moyens et distances
