@@ -571,16 +571,16 @@ Partial Public Class form1
 
             WebProgressDone("Mise à zéro rapide terminée")
 
-        Catch tout As TimeoutException
+        Catch ex As TimeoutException
             ' A timeout can leave the device partway through the sequence, hence the advice to
             ' power-cycle it.
             WebProgressError("Timeout pendant la mise à zéro rapide")
             MessageBox.Show(Traduit("Échec : timeout de communication." & vbCrLf & "Vérifiez le port série, l’adaptateur USB et la connexion de l’DRATETIA.") & vbCrLf & vbCrLf &
                             Traduit("Éteignez puis rallumez l'DRATETIA (il attend peut-être encore la suite), et cliquez sur Connecter avant de recommencer."),
                             Traduit("Erreur mise à zéro"), MessageBoxButtons.OK, MessageBoxIcon.Error)
-        Catch tout As Exception
-            WebProgressError("Erreur mise à zéro rapide : " & tout.Message)
-            MessageBox.Show(Traduit("Erreur : {0}", tout.Message),
+        Catch ex As Exception
+            WebProgressError("Erreur mise à zéro rapide : " & ex.Message)
+            MessageBox.Show(Traduit("Erreur : {0}", ex.Message),
                             Traduit("Erreur mise à zéro"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             ' The port is always closed and the upload controls hidden, whether or not the reset
@@ -732,14 +732,14 @@ Partial Public Class form1
 
             WebProgressDone("RAZ totale terminée")
 
-        Catch tout As TimeoutException
+        Catch ex As TimeoutException
             WebProgressError("Timeout pendant la RAZ totale")
             MessageBox.Show("Échec RAZ totale : timeout de communication." & vbCrLf &
                             "Vérifiez le port série, l’adaptateur USB et la connexion de l’DRATETIA.",
                             "Erreur RAZ totale", MessageBoxButtons.OK, MessageBoxIcon.Error)
-        Catch tout As Exception
-            WebProgressError("Erreur RAZ totale : " & tout.Message)
-            MessageBox.Show("Erreur RAZ totale : " & tout.Message, "Erreur RAZ totale", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Catch ex As Exception
+            WebProgressError("Erreur RAZ totale : " & ex.Message)
+            MessageBox.Show("Erreur RAZ totale : " & ex.Message, "Erreur RAZ totale", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             Try
                 If SerialPort1.IsOpen Then SerialPort1.Close()
