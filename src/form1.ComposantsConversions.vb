@@ -262,7 +262,7 @@ Partial Public Class form1
             End If
 
             For i As Integer = 1 To longueur
-                Dim t As String = "" + binar.Substring(a, 4)
+                Dim t As String = binar.Substring(a, 4)
                 a += 4
 
                 nb = decimal_binaire.convBinDec(t)
@@ -343,7 +343,6 @@ Partial Public Class form1
                     Next
                 End If
 
-                tmp = tmp.ToString()
 
                 bin += tmp
 
@@ -396,25 +395,25 @@ Partial Public Class form1
 
             Dim mantisseLSB As String = ""
             Dim mantisseMSB As String = ""
-            Dim expobrute2 As String = ""
-            Dim SignNbr As String = ""
+            Dim signeMantisseHaute As String = ""
+            Dim exposant As String = ""
 
             For i As Integer = 0 To 7
                 mantisseLSB += BinSeparated(i)
                 mantisseMSB += BinSeparated(8 + i)
-                expobrute2 += BinSeparated(16 + i)
-                SignNbr += BinSeparated(24 + i)
+                signeMantisseHaute += BinSeparated(16 + i)
+                exposant += BinSeparated(24 + i)
             Next i
 
             Dim mantisseLSBdec As Integer
             Dim mantisseMSBdec As Integer
-            Dim expobrutedec2 As Integer
-            Dim Signnbrdec As Integer
+            Dim signeMantisseHautedec As Integer
+            Dim exposantdec As Integer
 
             mantisseLSBdec = decimal_binaire.convBinDec(mantisseLSB)
             mantisseMSBdec = decimal_binaire.convBinDec(mantisseMSB)
-            expobrutedec2 = decimal_binaire.convBinDec(expobrute2)
-            Signnbrdec = decimal_binaire.convBinDec(SignNbr)
+            signeMantisseHautedec = decimal_binaire.convBinDec(signeMantisseHaute)
+            exposantdec = decimal_binaire.convBinDec(exposant)
 
 
             ' Each byte goes through a three-digit decimal string and back, so its value is
@@ -434,25 +433,25 @@ Partial Public Class form1
                 mantisseMSB = mantisseMSBdec.ToString
             End If
 
-            If (expobrutedec2 < 100) Then
-                expobrute2 = "0" + expobrutedec2.ToString
-                If (expobrutedec2 < 10) Then expobrute2 = "00" + expobrutedec2.ToString
+            If (signeMantisseHautedec < 100) Then
+                signeMantisseHaute = "0" + signeMantisseHautedec.ToString
+                If (signeMantisseHautedec < 10) Then signeMantisseHaute = "00" + signeMantisseHautedec.ToString
             Else
-                expobrute2 = expobrutedec2.ToString
+                signeMantisseHaute = signeMantisseHautedec.ToString
             End If
 
-            If (Signnbrdec < 100) Then
-                SignNbr = "0" + Signnbrdec.ToString
-                If (Signnbrdec < 10) Then SignNbr = "00" + Signnbrdec.ToString
+            If (exposantdec < 100) Then
+                exposant = "0" + exposantdec.ToString
+                If (exposantdec < 10) Then exposant = "00" + exposantdec.ToString
 
             Else
-                SignNbr = Signnbrdec.ToString
+                exposant = exposantdec.ToString
             End If
 
             microchip(0) = Convert.ToByte(mantisseLSB)
             microchip(1) = Convert.ToByte(mantisseMSB)
-            microchip(2) = Convert.ToByte(expobrute2)
-            microchip(3) = Convert.ToByte(SignNbr)
+            microchip(2) = Convert.ToByte(signeMantisseHaute)
+            microchip(3) = Convert.ToByte(exposant)
 
             Return microchip
         End Function
@@ -488,25 +487,25 @@ Partial Public Class form1
 
             Dim mantisseLSB As String = ""
             Dim mantisseMSB As String = ""
-            Dim expobrute2 As String = ""
-            Dim SignNbr As String = ""
+            Dim signeMantisseHaute As String = ""
+            Dim exposant As String = ""
 
             For i As Integer = 0 To 7
                 mantisseLSB += BinSeparated(i)
                 mantisseMSB += BinSeparated(8 + i)
-                expobrute2 += BinSeparated(16 + i)
-                SignNbr += BinSeparated(24 + i)
+                signeMantisseHaute += BinSeparated(16 + i)
+                exposant += BinSeparated(24 + i)
             Next i
 
             Dim mantisseLSBdec As Integer
             Dim mantisseMSBdec As Integer
-            Dim expobrutedec2 As Integer
-            Dim Signnbrdec As Integer
+            Dim signeMantisseHautedec As Integer
+            Dim exposantdec As Integer
 
             mantisseLSBdec = decimal_binaire.convBinDec(mantisseLSB)
             mantisseMSBdec = decimal_binaire.convBinDec(mantisseMSB)
-            expobrutedec2 = decimal_binaire.convBinDec(expobrute2)
-            Signnbrdec = decimal_binaire.convBinDec(SignNbr)
+            signeMantisseHautedec = decimal_binaire.convBinDec(signeMantisseHaute)
+            exposantdec = decimal_binaire.convBinDec(exposant)
 
 
             If (mantisseLSBdec < 100) Then
@@ -524,22 +523,22 @@ Partial Public Class form1
                 mantisseMSB = mantisseMSBdec.ToString
             End If
 
-            If (expobrutedec2 < 100) Then
-                expobrute2 = "0" + expobrutedec2.ToString
-                If (expobrutedec2 < 10) Then expobrute2 = "00" + expobrutedec2.ToString
+            If (signeMantisseHautedec < 100) Then
+                signeMantisseHaute = "0" + signeMantisseHautedec.ToString
+                If (signeMantisseHautedec < 10) Then signeMantisseHaute = "00" + signeMantisseHautedec.ToString
             Else
-                expobrute2 = expobrutedec2.ToString
+                signeMantisseHaute = signeMantisseHautedec.ToString
             End If
 
-            If (Signnbrdec < 100) Then
-                SignNbr = "0" + Signnbrdec.ToString
-                If (Signnbrdec < 10) Then SignNbr = "00" + Signnbrdec.ToString
+            If (exposantdec < 100) Then
+                exposant = "0" + exposantdec.ToString
+                If (exposantdec < 10) Then exposant = "00" + exposantdec.ToString
 
             Else
-                SignNbr = Signnbrdec.ToString
+                exposant = exposantdec.ToString
             End If
 
-            Return mantisseLSB & mantisseMSB & expobrute2 & SignNbr
+            Return mantisseLSB & mantisseMSB & signeMantisseHaute & exposant
         End Function
 
         ''' <summary>
